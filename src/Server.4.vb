@@ -703,9 +703,5 @@ Partial Public Class Server
 
 #End Region
 
-    Public Shared _DatabaseConnstr As String
-
-    Private _ReloadTblPlayers As Boolean
-
 End Class
 #End If

@@ -12,12 +12,6 @@ Partial Public Class Server
     Implements IServer
 
 
-    ''' <summary>
-    ''' Shared by every Server instance. Each method below opens its own short-lived connection from
-    ''' this string rather than holding one open.
-    ''' </summary>
-    Public Shared _DatabaseConnstr As String
-
 #Region "Group"
     ''' <summary>
     ''' Inserts a group and writes the database ID back into value.DBID before clients are notified,

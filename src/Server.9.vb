@@ -1,7 +1,6 @@
 #Region " Imports "
 
 Imports System.Data.OleDb
-Imports ValneRio.IPoint.IServer
 
 #End Region
 

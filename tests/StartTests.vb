@@ -1,0 +1,48 @@
+Imports System.IO
+Imports System.Xml.Linq
+
+<Collection("Server")>
+Public Class StartTests
+    Private ReadOnly _fx As ServerFixture
+
+    Public Sub New(fx As ServerFixture)
+        _fx = fx
+    End Sub
+
+    ''' <summary>
+    ''' The program, started as its own process from a copy of its folder, listens on the port of
+    ''' its config file and answers SystemTime with the current UTC time.
+    ''' </summary>
+    <Fact>
+    Public Sub ProgramListensOnConfiguredPortAndGivesSystemTime()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-start-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        For Each f As String In Directory.GetFiles(ServerFixture.ProgramFolder)
+            If Not f.EndsWith(".log") Then File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
+        Next
+        Dim config As String = Path.Combine(folder, "ValneRioIPoint.exe.config")
+        Dim port As String = XDocument.Load(config).Descendants("add").First(Function(e) e.@key = "Port").@value
+        Dim info As New ProcessStartInfo("mono", "ValneRioIPoint.exe")
+        info.WorkingDirectory = folder
+        info.UseShellExecute = False
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim program As Process = Process.Start(info)
+        Try
+            Dim server As IServer = CType(Activator.GetObject(GetType(IServer), "tcp://127.0.0.1:" & port & "/" & modMain.ccServerUri), IServer)
+            Dim answer As Date = Nothing
+            For attempt As Integer = 1 To 60
+                Try
+                    answer = server.SystemTime()
+                    Exit For
+                Catch ex As Exception
+                    Threading.Thread.Sleep(500)
+                End Try
+            Next
+            Assert.Equal(DateTimeKind.Utc, answer.Kind)
+            Assert.InRange((Date.UtcNow - answer).TotalSeconds, 0, 5)
+        Finally
+            program.Kill()
+            program.WaitForExit()
+        End Try
+    End Sub
+End Class
