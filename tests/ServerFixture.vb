@@ -1,18 +1,25 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports Mono.Data.Sqlite
 
 ''' <summary>
-''' One server for all tests, published in this process as the program's Main publishes it, and a
-''' client proxy to it over TCP on 127.0.0.1.
+''' One server for all tests, on fresh databases made from stubs/*.sql, published in this process
+''' as the program's Main publishes it, and a client proxy to it over TCP on 127.0.0.1.
 ''' </summary>
 Public Class ServerFixture
     Public ReadOnly Port As Integer
+    Public ReadOnly Srv As Server
     Public ReadOnly Client As IServer
 
     Public Sub New()
+        For Each name As String In {"database", "usage"}
+            Dim file As String = Path.Combine(ProgramFolder, name & ".mdb")
+            If IO.File.Exists(file) Then IO.File.Delete(file)
+            Exec(file, IO.File.ReadAllText(Path.Combine(ProgramFolder, name & ".sql")))
+        Next
         Port = FreePort()
-        modMain.Publish(Port)
+        Srv = modMain.Publish(Port)
         Client = CType(Activator.GetObject(GetType(IServer), "tcp://127.0.0.1:" & Port & "/" & modMain.ccServerUri), IServer)
     End Sub
 
@@ -21,6 +28,35 @@ Public Class ServerFixture
             Return Path.GetDirectoryName(GetType(Server).Assembly.Location)
         End Get
     End Property
+
+    Public Shared ReadOnly Property SystemDatabase As String
+        Get
+            Return Path.Combine(ProgramFolder, "database.mdb")
+        End Get
+    End Property
+
+    Public Shared Sub Exec(ByVal file As String, ByVal sql As String)
+        Using conn As New SqliteConnection("Data Source=" & file), cmd As New SqliteCommand(sql, conn)
+            conn.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Shared Function Query(ByVal file As String, ByVal sql As String) As DataTable
+        Using conn As New SqliteConnection("Data Source=" & file), cmd As New SqliteCommand(sql, conn)
+            conn.Open()
+            Dim table As New DataTable
+            table.Load(cmd.ExecuteReader())
+            Return table
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A passive console connection with the stored (empty) authentication string.
+    ''' </summary>
+    Public Function ConnectConsole() As Guid
+        Return Client.Connect("site", "console", False, CType(Nothing, ISchedulerApplication), "", Nothing)
+    End Function
 
     Public Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
