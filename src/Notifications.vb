@@ -407,7 +407,7 @@ Public Class Notifications
 
         Public Sub Send()
             Try
-                If Not SchedulerApp Is Nothing Then SchedulerApp.PlayerConnected(ID)
+                If Not SchedulerApp Is Nothing Then SchedulerApp.PlayerDisconnected(ID)
             Catch ex As Exception
                 ' Did not work: who cares
             End Try

@@ -458,7 +458,7 @@ Partial Public Class Server
 			ci.Notifications = New ArrayList()
 			ci.Properties = Properties
 
-			_sdkapplications.Add(cg, client)
+			_sdkapplications.Add(cg, ci)
 
 			_alivetimestamps.Add(cg, DateTime.UtcNow)
 

@@ -58,6 +58,33 @@ Public Class ServerFixture
         Return Client.Connect("site", "console", False, CType(Nothing, ISchedulerApplication), "", Nothing)
     End Function
 
+    ''' <summary>
+    ''' Adds a player as a console does and returns it as Players lists it, with its DBID.
+    ''' </summary>
+    Public Function AddPlayer(ByVal console As Guid, ByVal name As String) As Server.Player
+        Dim p As New Server.Player
+        p.Name = name
+        Client.AddPlayer(console, p)
+        Return FindPlayer(console, name)
+    End Function
+
+    Public Function FindPlayer(ByVal console As Guid, ByVal name As String) As Server.Player
+        For Each p As Server.Player In Client.Players(console)
+            If p.Name = name Then Return p
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' A private field of the server, as its timers and caches are reached from a test.
+    ''' </summary>
+    Public Function Field(Of T)(ByVal name As String) As T
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Dim member As Reflection.PropertyInfo = GetType(Server).GetProperty(name, flags)
+        If member IsNot Nothing Then Return CType(member.GetValue(Srv), T)
+        Return CType(GetType(Server).GetField(name, flags).GetValue(Srv), T)
+    End Function
+
     Public Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
