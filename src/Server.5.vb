@@ -186,10 +186,9 @@ Partial Public Class Server
             ' Thumbnails are kept under the user's temp folder, one file per player name.
             Dim filename = String.Concat(My.Computer.FileSystem.SpecialDirectories.Temp, "\", ccProgramCompany, "\", ccProgramName, "\Thumbnails")
             If Not Directory.Exists(filename) Then Directory.CreateDirectory(filename)
-            Dim fn As String = String.Concat(filename, "\", pl.Name, ccThumbnailExtension)
             ' A "/" in a player name would otherwise add a folder level. "Hall/A" becomes
             ' "Hall_A.jpg".
-            If fn.Contains("/") Then fn = fn.Replace("/", "_")
+            Dim fn As String = String.Concat(filename, "\", pl.Name.Replace("/", "_"), ccThumbnailExtension)
             If Directory.Exists(filename) Then
                 Dim img As Bitmap = Nothing
                 Dim ms As New MemoryStream(Thumbnail)
@@ -200,7 +199,8 @@ Partial Public Class Server
                 img = CType(bf.Deserialize(ms), Bitmap)
                 ' Removes the old file so the newest thumbnail replaces it.
                 If File.Exists(fn) Then File.Delete(fn)
-                img.Save(fn)
+                ' The full path, because the image library takes the name as it is given.
+                img.Save(Path.GetFullPath(fn))
                 'Upload File
                 Try
                     Dim t As New tCreateFTPThumbnail
@@ -280,7 +280,7 @@ Partial Public Class Server
             If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim filename = String.Concat(My.Computer.FileSystem.SpecialDirectories.Temp, "\", ccProgramCompany, "\", ccProgramName, "\Thumbnails")
             If Not Directory.Exists(filename) Then Directory.CreateDirectory(filename)
-            Dim fn As String = String.Concat(filename, "\", pl.Name, Server.ccThumbnailExtension)
+            Dim fn As String = String.Concat(filename, "\", pl.Name.Replace("/", "_"), Server.ccThumbnailExtension)
             If Directory.Exists(filename) Then
                 'Delete local copy
                 If File.Exists(fn) Then File.Delete(fn)
@@ -298,7 +298,7 @@ Partial Public Class Server
                     t.Password = GetSetting(ConnectionID, "FTP password")
                     ' Must give the same remote name as SaveThumbnailFile, or the uploaded
                     ' file is left behind.
-                    t.Filename = String.Concat(Path.GetFileNameWithoutExtension(pl.Name), Server.ccThumbnailExtension)
+                    t.Filename = String.Concat(Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")), Server.ccThumbnailExtension)
                     upload = True
                 Case FTPUploadPlayersMode.UsePlayerSettings
                     If pl.FTPUpload Then
@@ -309,7 +309,7 @@ Partial Public Class Server
                         If pl.FTPFilename <> "" Then
                             t.Filename = String.Concat(pl.FTPFilename, Server.ccThumbnailExtension)
                         Else
-                            t.Filename = String.Concat(Path.GetFileNameWithoutExtension(pl.Name), Server.ccThumbnailExtension)
+                            t.Filename = String.Concat(Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")), Server.ccThumbnailExtension)
                         End If
                         upload = True
                     End If
@@ -342,10 +342,10 @@ Partial Public Class Server
                         'Delete from FTP server
                         Try
                             For Each pl As Player In Players(_SystemGuid)
-                                ' The file name must equal the player name exactly, case
-                                ' included. The local file is already gone even if no player
+                                ' The file name must equal the player name as
+                                ' SaveThumbnailFile writes it, case included. The local file is already gone even if no player
                                 ' matches.
-                                If Path.GetFileNameWithoutExtension(sf.FullName) = pl.Name Then
+                                If Path.GetFileNameWithoutExtension(sf.FullName) = pl.Name.Replace("/", "_") Then
                                     Dim t As New tDeleteFTPThumbnail
                                     Select Case CType(GetSetting(_SystemGuid, "FTP upload mode"), FTPUploadPlayersMode)
                                         Case FTPUploadPlayersMode.All

@@ -17,8 +17,8 @@ Public Class StartTests
     Public Sub ProgramListensOnConfiguredPortAndGivesSystemTime()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-start-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(folder)
-        For Each f As String In Directory.GetFiles(ServerFixture.ProgramFolder)
-            If Not f.EndsWith(".log") Then File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
+        For Each f As String In {"ValneRioIPoint.exe", "ValneRioIPoint.exe.config", "Mono.Data.Sqlite.dll", "site.xml", "database.mdb", "usage.mdb"}
+            File.Copy(Path.Combine(ServerFixture.ProgramFolder, f), Path.Combine(folder, f))
         Next
         Dim config As String = Path.Combine(folder, "ValneRioIPoint.exe.config")
         Dim port As String = XDocument.Load(config).Descendants("add").First(Function(e) e.@key = "Port").@value
