@@ -188,6 +188,7 @@ Partial Public Class Server
                     assignment.DBID = row.Item("ID")
                     assignment.Group = row.Item("TblGroups.Name") & ""
                     assignment.Player = row.Item("TblPlayers.Name") & ""
+                    assignment.Type = row.Item("Type")
                     assignment.Playlist = row.Item("TblPlaylists.Name") & ""
                     assignment.Ticker = row.Item("TblTickers.Name") & ""
                     assignment.Priority = row.Item("Priority")
@@ -204,6 +205,18 @@ Partial Public Class Server
                     assignment.Fridays = row.Item("Fridays")
                     assignment.Saturdays = row.Item("Saturdays")
                     assignment.Sundays = row.Item("Sundays")
+                    assignment.TVMode = row.Item("TVMode")
+                    assignment.TVLeft = row.Item("TVLeft")
+                    assignment.TVTop = row.Item("TVTop")
+                    assignment.TVWidth = row.Item("TVWidth")
+                    assignment.TVHeight = row.Item("TVHeight")
+                    assignment.TVChannel = row.Item("TVChannel")
+                    assignment.MMSMode = row.Item("MMSMode")
+                    assignment.MMSLeft = row.Item("MMSLeft")
+                    assignment.MMSTop = row.Item("MMSTop")
+                    assignment.MMSWidth = row.Item("MMSWidth")
+                    assignment.MMSHeight = row.Item("MMSHeight")
+                    assignment.MMSChannel = row.Item("MMSChannel") & ""
                     c.Add(assignment)
                 End If
             Next
