@@ -153,7 +153,7 @@ Partial Public Class Server
 			myOleDbCommand = New OleDbCommand()
 
 			myOleDbCommand.CommandType = CommandType.TableDirect
-			myOleDbCommand.CommandText = "tblTextMessage"
+			myOleDbCommand.CommandText = "tblTextMessages"
 			myOleDbCommand.Connection = New OleDbConnection(_DatabaseConnstr)
 
 			myOleDbDataAdapter = New OleDbDataAdapter(myOleDbCommand)
@@ -374,7 +374,26 @@ Partial Public Class Server
 
 	Public Sub StatusTextMessage(ByVal ConnectionID As System.Guid, ByVal TextMessageID As Double, ByVal Type As Double) Implements IServer.StatusTextMessage
 		Try
+			If Not _playerapplications.Contains(ConnectionID) Then Throw New Exception("You are not logged on.")
+			Dim playername As String = CType(_playerapplications(ConnectionID), ConnectionInfo).Name
 
+			' The calling player reports that the message has arrived (1), been displayed (2),
+			' acknowledged (3) or closed (4); that date of its assignment becomes now.
+			For Each assignment As TextMessageAssignment In TextMessageAssignments(ConnectionID)
+				If assignment.TextMessageID = TextMessageID AndAlso assignment.Player.ToLower = playername.ToLower Then
+					Select Case Type
+						Case 1
+							assignment.Arrived = Now
+						Case 2
+							assignment.Displayed = Now
+						Case 3
+							assignment.Acknowledged = Now
+						Case 4
+							assignment.Closed = Now
+					End Select
+					EditTextMessageAssignment(ConnectionID, assignment)
+				End If
+			Next
 		Catch ex As Exception
 			LogEvent("StatusTextMessage: " & ex.Message, EventLogEntryType.Error, False, Me)
 			Throw New Exception(ex.Message)
@@ -399,7 +418,7 @@ Partial Public Class Server
 				myTextMessageAssignment.DBID = myDataRow("ID")
 				myTextMessageAssignment.TextMessageID = myDataRow("TextMessageID")
 				' niet de ID van de player opslaan, maar de naam
-				myTextMessageAssignment.Player = myDataRow("TblPlayers.Name") & ""
+				myTextMessageAssignment.Player = GetPlayerName(myDataRow("PlayerID")) & ""
 				myTextMessageAssignment.Arrived = myDataRow("Arrived")
 				myTextMessageAssignment.Displayed = myDataRow("Displayed")
 				myTextMessageAssignment.Acknowledged = myDataRow("Acknowledged")
