@@ -1437,6 +1437,21 @@ Partial Public Class Server
         Public Item As String
         Public Sub Run()
             Try
+                ' Closes the player's open usage record of this item: the newest row of it gets
+                ' Stop = now. Parameters are bound by position.
+                Using conn As New OleDb.OleDbConnection(_UsageConnstr)
+                    conn.Open()
+                    Dim Command As New OleDb.OleDbCommand("UPDATE TblUsage SET [Stop] = ? WHERE Player = ? AND Playlist = ? AND Type = ? AND Item = ? AND Start = " &
+                        "(SELECT MAX(Start) FROM TblUsage WHERE Player = ? AND Playlist = ? AND Type = ? AND Item = ?)", conn)
+                    Command.Parameters.AddWithValue("@Stop", Now)
+                    For i As Integer = 1 To 2
+                        Command.Parameters.AddWithValue("@Player", Me.Player)
+                        Command.Parameters.AddWithValue("@Playlist", Me.Playlist)
+                        Command.Parameters.AddWithValue("@Type", Me.Type)
+                        Command.Parameters.AddWithValue("@Item", Me.Item)
+                    Next
+                    Command.ExecuteNonQuery()
+                End Using
             Catch ex As Exception
                 LogEvent("UsageLogfile error: " & ex.Message, EventLogEntryType.Error, False, Nothing)
             End Try

@@ -530,11 +530,11 @@ Partial Public Class Server
     ''' </summary>
     Private Shared Sub EnsureInsideHome(ByVal home As String, ByVal target As String)
         Dim root As String = Path.GetFullPath(home)
-        ' Both paths end with a backslash before comparing, so "C:\Home2\" does not pass as
+        ' Both paths end with a separator before comparing, so "C:\Home2\" does not pass as
         ' being under "C:\Home\", while target equal to home still passes.
-        If Not root.EndsWith("\") Then root += "\"
+        If Not root.EndsWith(Path.DirectorySeparatorChar) Then root += Path.DirectorySeparatorChar
         Dim full As String = Path.GetFullPath(target)
-        If Not full.EndsWith("\") Then full += "\"
+        If Not full.EndsWith(Path.DirectorySeparatorChar) Then full += Path.DirectorySeparatorChar
         ' Windows paths are case-insensitive, so "c:\home\x\" still counts as inside
         ' "C:\Home\".
         If Not full.StartsWith(root, StringComparison.OrdinalIgnoreCase) Then Throw New Exception("Path is outside the home folder.")

@@ -1,0 +1,68 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' A small SMTP server on 127.0.0.1 for the tests: it takes one session and keeps the message text
+''' of each mail sent in it.
+''' </summary>
+Public Class SmtpListener
+    Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
+    Public ReadOnly Mails As New Concurrent.ConcurrentQueue(Of String)
+
+    Public Sub New()
+        _listener.Start()
+        Dim t As New Threading.Thread(AddressOf Serve)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    Public ReadOnly Property Port As Integer
+        Get
+            Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Waits up to 30 seconds for a mail and returns its text with soft line breaks joined.
+    ''' </summary>
+    Public Function WaitForMail() As String
+        Dim mail As String = Nothing
+        Dim until As Date = Date.UtcNow.AddSeconds(30)
+        While Not Mails.TryDequeue(mail) AndAlso Date.UtcNow < until
+            Threading.Thread.Sleep(50)
+        End While
+        If mail Is Nothing Then Throw New Xunit.Sdk.XunitException("No mail arrived.")
+        Return mail.Replace("=" & vbCrLf, "")
+    End Function
+
+    Private Sub Serve()
+        Using client As TcpClient = _listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+            Dim reader As New StreamReader(stream, Encoding.ASCII)
+            Dim writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
+            writer.WriteLine("220 ready")
+            Do
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                Select Case line.Split(" "c)(0).ToUpperInvariant
+                    Case "DATA"
+                        writer.WriteLine("354 go on")
+                        Dim text As New StringBuilder
+                        Do
+                            line = reader.ReadLine()
+                            If line Is Nothing OrElse line = "." Then Exit Do
+                            text.Append(line).Append(vbCrLf)
+                        Loop
+                        Mails.Enqueue(text.ToString)
+                        writer.WriteLine("250 queued")
+                    Case "QUIT"
+                        writer.WriteLine("221 bye")
+                        Exit Do
+                    Case Else
+                        writer.WriteLine("250 ok")
+                End Select
+            Loop
+        End Using
+    End Sub
+End Class
