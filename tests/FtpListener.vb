@@ -8,24 +8,11 @@ Imports System.Text
 ''' the files stored to it (STOR) by their path.
 ''' </summary>
 Public Class FtpListener
-    Private ReadOnly _control As New TcpListener(IPAddress.Loopback, 0)
+    Inherits LoopbackListener
     Public ReadOnly Files As New Concurrent.ConcurrentDictionary(Of String, Byte())
 
-    Public Sub New()
-        _control.Start()
-        Dim t As New Threading.Thread(AddressOf Serve)
-        t.IsBackground = True
-        t.Start()
-    End Sub
-
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(_control.LocalEndpoint, IPEndPoint).Port
-        End Get
-    End Property
-
-    Private Sub Serve()
-        Using client As TcpClient = _control.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+    Protected Overrides Sub Serve()
+        Using client As TcpClient = Listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
             Dim reader As New StreamReader(stream, Encoding.ASCII)
             Dim writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
             Dim data As TcpListener = Nothing

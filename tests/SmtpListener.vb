@@ -8,21 +8,8 @@ Imports System.Text
 ''' of each mail sent in it.
 ''' </summary>
 Public Class SmtpListener
-    Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
+    Inherits LoopbackListener
     Public ReadOnly Mails As New Concurrent.ConcurrentQueue(Of String)
-
-    Public Sub New()
-        _listener.Start()
-        Dim t As New Threading.Thread(AddressOf Serve)
-        t.IsBackground = True
-        t.Start()
-    End Sub
-
-    Public ReadOnly Property Port As Integer
-        Get
-            Return CType(_listener.LocalEndpoint, IPEndPoint).Port
-        End Get
-    End Property
 
     ''' <summary>
     ''' Waits up to 30 seconds for a mail and returns its text with soft line breaks joined.
@@ -37,8 +24,8 @@ Public Class SmtpListener
         Return mail.Replace("=" & vbCrLf, "")
     End Function
 
-    Private Sub Serve()
-        Using client As TcpClient = _listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+    Protected Overrides Sub Serve()
+        Using client As TcpClient = Listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
             Dim reader As New StreamReader(stream, Encoding.ASCII)
             Dim writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
             writer.WriteLine("220 ready")
