@@ -98,9 +98,7 @@ Public Class FileUsageMailTests
         Dim id As Guid = _fx.ConnectConsole()
         Try
             _fx.Client.SendMail(id, "server@example.org", "desk@example.org", "", "127.0.0.1", "Screens", "All screens are on.", smtp.Port, False, "", "", False, True)
-            Dim mail As String = smtp.WaitForMail()
-            Assert.Contains("Subject: Screens", mail)
-            Assert.Contains("All screens are on.", mail)
+            Assert.Contains("Subject: Screens", smtp.WaitForMail("All screens are on."))
         Finally
             _fx.Client.Disconnect(id)
         End Try
@@ -119,9 +117,7 @@ Public Class FileUsageMailTests
             Next
             _fx.Client.Disconnect(_fx.Client.Connect("site", "Mailer", False, CType(Nothing, IPlayerApplication), "", Nothing))
             timer.Interval = 200
-            Dim mail As String = smtp.WaitForMail()
-            Assert.Contains("Player connected (passive) from Mailer.", mail)
-            Assert.Contains("Player Mailer disconnected", mail)
+            Assert.Contains("Player Mailer disconnected", smtp.WaitForMail("Player connected (passive) from Mailer."))
         Finally
             timer.Interval = 20000
             _fx.Client.SaveSetting(id, "Mail Alert Enabled", "")

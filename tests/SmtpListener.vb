@@ -4,27 +4,34 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' A small SMTP server on 127.0.0.1 for the tests: it takes one session and keeps the message text
-''' of each mail sent in it.
+''' A small SMTP server on 127.0.0.1 for the tests: it takes one session after another and keeps
+''' the message text of each mail sent to it.
 ''' </summary>
 Public Class SmtpListener
     Inherits LoopbackListener
     Public ReadOnly Mails As New Concurrent.ConcurrentQueue(Of String)
 
     ''' <summary>
-    ''' Waits up to 30 seconds for a mail and returns its text with soft line breaks joined.
+    ''' Waits up to 30 seconds for a mail holding text, and returns it with soft line breaks joined.
     ''' </summary>
-    Public Function WaitForMail() As String
-        Dim mail As String = Nothing
+    Public Function WaitForMail(ByVal text As String) As String
         Dim until As Date = Date.UtcNow.AddSeconds(30)
-        While Not Mails.TryDequeue(mail) AndAlso Date.UtcNow < until
+        Do
+            For Each mail As String In Mails
+                If mail.Replace("=" & vbCrLf, "").Contains(text) Then Return mail.Replace("=" & vbCrLf, "")
+            Next
             Threading.Thread.Sleep(50)
-        End While
-        If mail Is Nothing Then Throw New Xunit.Sdk.XunitException("No mail arrived.")
-        Return mail.Replace("=" & vbCrLf, "")
+        Loop While Date.UtcNow < until
+        Throw New Xunit.Sdk.XunitException("No mail with " & text & " arrived.")
     End Function
 
     Protected Overrides Sub Serve()
+        Do
+            Session()
+        Loop
+    End Sub
+
+    Private Sub Session()
         Using client As TcpClient = Listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
             Dim reader As New StreamReader(stream, Encoding.ASCII)
             Dim writer As New StreamWriter(stream, Encoding.ASCII) With {.AutoFlush = True, .NewLine = vbCrLf}
