@@ -31,9 +31,12 @@ Public Module modMain
         Dim properties As New Hashtable
         properties("port") = Port
         ChannelServices.RegisterChannel(New TcpChannel(properties, New BinaryClientFormatterSinkProvider, serverprovider), False)
+        ' A lease time of zero is an infinite lease; where the runtime lets such a lease run out
+        ' anyway (Mono), the sponsor renews it each time.
         LifetimeServices.LeaseTime = TimeSpan.Zero
         Dim srv As New Server
         RemotingServices.Marshal(srv, ccServerUri, GetType(IServer))
+        Call New ClientSponsor().Register(srv)
         LogDebug("Server listening on tcp port " & Port)
         Return srv
     End Function

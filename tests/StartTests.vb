@@ -28,16 +28,18 @@ Public Class StartTests
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim program As Process = Process.Start(info)
         Try
-            Dim server As IServer = CType(Activator.GetObject(GetType(IServer), "tcp://127.0.0.1:" & port & "/" & modMain.ccServerUri), IServer)
-            Dim answer As Date = Nothing
             For attempt As Integer = 1 To 60
                 Try
-                    answer = server.SystemTime()
+                    Call New Net.Sockets.TcpClient("127.0.0.1", CInt(port)).Close()
                     Exit For
                 Catch ex As Exception
                     Threading.Thread.Sleep(500)
                 End Try
             Next
+            ' The first call comes after the runtime's first look at leases, so an ended lease shows.
+            Threading.Thread.Sleep(12000)
+            Dim server As IServer = CType(Activator.GetObject(GetType(IServer), "tcp://127.0.0.1:" & port & "/" & modMain.ccServerUri), IServer)
+            Dim answer As Date = server.SystemTime()
             Assert.Equal(DateTimeKind.Utc, answer.Kind)
             Assert.InRange((Date.UtcNow - answer).TotalSeconds, 0, 5)
         Finally
