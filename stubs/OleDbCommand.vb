@@ -19,7 +19,6 @@ Namespace Global.System.Data.OleDb
 
     Public Class OleDbParameter
         Public ParameterName As String
-        Public OleDbType As OleDbType
         Public Value As Object
     End Class
 
@@ -35,9 +34,7 @@ Namespace Global.System.Data.OleDb
         End Function
 
         Public Function Add(ByVal parameterName As String, ByVal type As OleDbType, ByVal size As Integer, ByVal sourceColumn As String) As OleDbParameter
-            Dim p As OleDbParameter = AddWithValue(parameterName, Nothing)
-            p.OleDbType = type
-            Return p
+            Return AddWithValue(parameterName, Nothing)
         End Function
 
         Public Sub Clear()
@@ -150,8 +147,7 @@ Namespace Global.System.Data.OleDb
         ''' </summary>
         Private Shared Function ParseJetDate(ByVal literal As String) As Date
             Dim formats() As String = {"M/d/yyyy", "M/d/yyyy H:m:s", "H:m:s", "H:m"}
-            Dim d As Date = Date.ParseExact(literal.Trim, formats, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault)
-            Return d
+            Return Date.ParseExact(literal.Trim, formats, CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault)
         End Function
 
         ''' <summary>

@@ -28,7 +28,7 @@ Public Class AssignmentTests
 
         Public Sub New(fx As ServerFixture)
             _fx = fx
-            Id = fx.Client.Connect("site", "", True, Console, "", Nothing)
+            Id = fx.ConnectConsole(Console)
             Player = fx.AddPlayer(Id, "Reception")
             fx.Client.AddGroup(Id, New Server.Group With {.Name = "Floor 1"})
             Group = fx.Client.Groups(Id).Cast(Of Server.Group).Single(Function(g) g.Name = "Floor 1")

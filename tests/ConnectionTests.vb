@@ -17,7 +17,7 @@ Public Class ConnectionTests
     <Fact>
     Public Sub ActiveConsoleIsToldOfPlayerConnectAliveMessageAndDisconnect()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Dim player As Server.Player = _fx.AddPlayer(id, "Lobby")
         Try
             Dim pid As Guid = ConnectPlayer("Lobby")

@@ -16,7 +16,7 @@ Public Class PlayerGroupTests
     <Fact>
     Public Sub PlayerIsAddedEditedAndDeletedAndConsolesAreTold()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Try
             Dim player As Server.Player = _fx.AddPlayer(id, "Entrance")
             console.Log.WaitFor("PlayerAdded", Function(c) CType(c(1), IServer.Player).Name = "Entrance")
@@ -74,7 +74,7 @@ Public Class PlayerGroupTests
     <Fact>
     Public Sub PlaylistInfoAndThumbnailOfAPlayerReachConsoles()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Dim player As Server.Player = _fx.AddPlayer(id, "Hall/A")
         Dim pid As Guid = _fx.Client.Connect("site", "Hall/A", False, CType(Nothing, IPlayerApplication), "", Nothing)
         Try
@@ -162,7 +162,7 @@ Public Class PlayerGroupTests
     <Fact>
     Public Sub GroupMembersAreSavedListedAndRemovedWithTheGroup()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Dim one As Server.Player = _fx.AddPlayer(id, "One")
         Dim two As Server.Player = _fx.AddPlayer(id, "Two")
         Try

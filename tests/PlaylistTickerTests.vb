@@ -30,7 +30,7 @@ Public Class PlaylistTickerTests
     <Fact>
     Public Sub PlaylistWithTwoItemsIsAddedEditedAndDeleted()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Try
             _fx.Client.AddPlaylist(id, New Server.Playlist With {.Name = "Lobby loop", .AdvanceTime = 10})
             console.Log.WaitFor("PlaylistAdded", Function(c) CType(c(1), IServer.Playlist).Name = "Lobby loop")

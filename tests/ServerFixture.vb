@@ -52,10 +52,11 @@ Public Class ServerFixture
     End Function
 
     ''' <summary>
-    ''' A passive console connection with the stored (empty) authentication string.
+    ''' A console connection with the stored (empty) authentication string: active when it hands
+    ''' in a callback, passive otherwise.
     ''' </summary>
-    Public Function ConnectConsole() As Guid
-        Return Client.Connect("site", "console", False, CType(Nothing, ISchedulerApplication), "", Nothing)
+    Public Function ConnectConsole(Optional ByVal callback As ConsoleCallback = Nothing) As Guid
+        Return Client.Connect("site", "console", callback IsNot Nothing, CType(callback, ISchedulerApplication), "", Nothing)
     End Function
 
     ''' <summary>

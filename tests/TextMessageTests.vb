@@ -12,7 +12,7 @@ Public Class TextMessageTests
     <Fact>
     Public Sub TextMessageIsAddedEditedAndDeletedAndConsolesAreTold()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Try
             Dim message As New Server.TextMessage With {.DBID = 7, .Title = "Fire drill", .Message = "At noon", .SendAt = Today.AddHours(9), .AutoClose = 30, .UserClose = True}
             _fx.Client.AddTextMessage(id, message)
@@ -37,7 +37,7 @@ Public Class TextMessageTests
     <Fact>
     Public Sub AssignmentsOfAMessageNameThePlayerAndPlayersReportTheirStatus()
         Dim console As New ConsoleCallback("desk")
-        Dim id As Guid = _fx.Client.Connect("site", "", True, console, "", Nothing)
+        Dim id As Guid = _fx.ConnectConsole(console)
         Dim north As Server.Player = _fx.AddPlayer(id, "North")
         Dim south As Server.Player = _fx.AddPlayer(id, "South")
         Dim message As New Server.TextMessage With {.DBID = 8, .Title = "Closing", .Message = "Closing at six", .SendAt = Today}
