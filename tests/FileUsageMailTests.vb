@@ -12,7 +12,7 @@ Public Class FileUsageMailTests
     End Sub
 
     Private Shared Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-" & Guid.NewGuid.ToString("N"))
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "server-files-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function

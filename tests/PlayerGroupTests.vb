@@ -81,7 +81,7 @@ Public Class PlayerGroupTests
             Assert.True(_fx.Client.ThumbnailNeeded(pid))
             _fx.Client.UpdatePlaylistInfo(pid, player, "Morning", "a.mp4", "3", 0, "Noon", #12:00:00 PM#)
             console.Log.WaitFor("PlayerPlaylistInfo", Function(c) CStr(c(2)) = "Morning" AndAlso CStr(c(5)) = "Noon")
-            Dim saved As String = Path.Combine(Path.GetTempPath(), "ValneRio", "iPoint Server", "Thumbnails", "Hall_A.jpg")
+            Dim saved As String = Path.Combine(Path.GetTempPath(), ccProgramCompany, ccProgramName, "Thumbnails", "Hall_A.jpg")
             File.Delete(saved)
             Dim ms As New MemoryStream
             Call New BinaryFormatter().Serialize(ms, New Bitmap(8, 8))
@@ -125,7 +125,7 @@ Public Class PlayerGroupTests
 
     <Fact>
     Public Sub RemoteFolderOnAMappedDriveIsResolved()
-        Dim share As String = Path.Combine(Path.GetTempPath(), "ipoint-share-" & Guid.NewGuid.ToString("N"))
+        Dim share As String = Path.Combine(Path.GetTempPath(), "server-share-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(share, "media"))
         Dim id As Guid = _fx.ConnectConsole()
         Dim player As Server.Player = _fx.AddPlayer(id, "Gallery")

@@ -12,7 +12,7 @@ Public Class PlaylistTickerTests
     End Sub
 
     Private Shared Function MediaFile(ByVal name As String) As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-media")
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "server-media")
         Directory.CreateDirectory(folder)
         Dim file As String = Path.Combine(folder, name)
         IO.File.WriteAllText(file, name)
@@ -82,7 +82,7 @@ Public Class PlaylistTickerTests
 
     <Fact>
     Public Sub DatabaseTickerJoinsItsRowsAndPlayersGetTheChangedText()
-        Dim news As String = Path.Combine(Path.GetTempPath(), "ipoint-news-" & Guid.NewGuid.ToString("N") & ".mdb")
+        Dim news As String = Path.Combine(Path.GetTempPath(), "server-news-" & Guid.NewGuid.ToString("N") & ".mdb")
         ServerFixture.Exec(news, "CREATE TABLE News (Headline TEXT); INSERT INTO News VALUES ('Sun'); INSERT INTO News VALUES ('Rain');")
         Dim player As New PlayerCallback("Wall")
         Dim pid As Guid = _fx.Client.Connect("site", "Wall", True, player, "", Nothing)

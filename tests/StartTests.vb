@@ -15,7 +15,7 @@ Public Class StartTests
     ''' </summary>
     <Fact>
     Public Sub ProgramListensOnConfiguredPortAndGivesSystemTime()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-start-" & Guid.NewGuid.ToString("N"))
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "server-start-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(folder)
         For Each f As String In {"ValneRioIPoint.exe", "ValneRioIPoint.exe.config", "Mono.Data.Sqlite.dll", "site.xml", "database.mdb", "usage.mdb"}
             File.Copy(Path.Combine(ServerFixture.ProgramFolder, f), Path.Combine(folder, f))
