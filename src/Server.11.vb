@@ -9,8 +9,8 @@ Partial Public Class Server
 #Region "Old API"
 
     ''' <summary>
-    ''' Returns the ID of the named ticker. A missing name returns -1, which callers store or
-    ''' match as NULL; an unknown name throws instead.
+    ''' Returns the ID of the named ticker. A missing name returns -1; an unknown name throws
+    ''' instead.
     ''' </summary>
     Private Function GetTickerID(ByVal Name As String) As Double
         Dim command As OleDbCommand
@@ -234,9 +234,8 @@ Partial Public Class Server
             Else
                 sql = sql & " AND PlayerID=" & PlayerID
             End If
-            ' -1 means no ticker name was given; for any Type but 4 the column was left unset
-            ' above.
-            If TickerID = -1 Then
+            ' For any Type but 4 the column was left unset above, so it is matched as IS NULL.
+            If value.Type <> 4 Then
                 sql = sql & " AND TickerID IS NULL"
             Else
                 sql = sql & " AND TickerID=" & TickerID
@@ -406,10 +405,10 @@ Partial Public Class Server
             Else
                 row("PlayerID") = PlayerID
             End If
-            ' Both IDs are written whatever the Type. PlaylistID is 0 unless Type is 1 or 2,
-            ' and TickerID is -1 when no ticker name was given.
-            row("PlaylistID") = PlaylistID
-            row("TickerID") = TickerID
+            ' As in AddAssignment, PlaylistID is kept only for Type 1 or 2 and TickerID only for
+            ' Type 4; otherwise the column is NULL.
+            If value.Type = 1 Or value.Type = 2 Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
+            If value.Type = 4 Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
             row("Type") = value.Type
             row("Priority") = value.Priority
             row("DateFrom") = value.DateFrom

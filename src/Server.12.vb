@@ -309,7 +309,7 @@ Implements IServer
                         ' remaining players are still served.
                         Try
                             ' Send message
-                            If cinfo.Name.ToLower <> My.Computer.Name Then
+                            If cinfo.Name.ToLower <> My.Computer.Name.ToLower Then
                                 DebugMsg = "Broadcasting current time to player " & cinfo.Name
                                 LogDebug(DebugMsg)
                                 SendCurrentTime(cinfo.Name)
@@ -444,27 +444,31 @@ Implements IServer
                 Return Nothing
             End If
 
-            ' Load all settings in hashtable if not already loaded
-            If _htSettings Is Nothing Then
-                _htSettings = New SortedList
-                SyncLock _htSettings
+            ' Load all settings in hashtable if not already loaded. The list is filled before it
+            ' is shared, and read through its own reference, so another thread never sees it half
+            ' filled and a save that drops the cache meanwhile does not take it from this reader.
+            Dim settings As SortedList = _htSettings
+            If settings Is Nothing Then
+                settings = New SortedList
+                SyncLock settings
                     table = Database.GetDataText(_DatabaseConnstr, "tblsettings", "select * from tblsettings order by name")
                     For Each row In table.Rows
-                        If _htSettings.Contains(row("Name")) = False Then
-                            _htSettings.Add(row("Name"), row("Value") & "")
+                        If settings.Contains(row("Name")) = False Then
+                            settings.Add(row("Name"), row("Value") & "")
                         End If
                     Next
                     table.Dispose()
                 End SyncLock
+                _htSettings = settings
             End If
 
             ' Retrieve specific setting
-            If _htSettings Is Nothing Then
+            If settings Is Nothing Then
                 GetSetting = Nothing
-            ElseIf _htSettings.Contains(Name) = False Then
+            ElseIf settings.Contains(Name) = False Then
                 GetSetting = Nothing
             Else
-                GetSetting = _htSettings.Item(Name)
+                GetSetting = settings.Item(Name)
             End If
 
         Catch ex As Exception
@@ -570,6 +574,8 @@ Implements IServer
             End Try
             Try
                 If cm Is Nothing = False Then
+                    ' The connection too, which the success path alone closed.
+                    If cm.Connection Is Nothing = False Then cm.Connection.Dispose()
                     cm.Dispose()
                 End If
             Catch

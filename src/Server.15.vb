@@ -398,13 +398,15 @@ Partial Public Class Server
             mMail.Body = Body
 
             Dim key As Date = Now
-            If _MailMessages.ContainsKey(key) Then
-                Dim v As MailMessage = _MailMessages(key)
-                v.Body &= " " & Body
-                _MailMessages(key) = v
-            Else
-                _MailMessages.Add(key, mMail)
-            End If
+            SyncLock _MailLock
+                If _MailMessages.ContainsKey(key) Then
+                    Dim v As MailMessage = _MailMessages(key)
+                    v.Body &= " " & Body
+                    _MailMessages(key) = v
+                Else
+                    _MailMessages.Add(key, mMail)
+                End If
+            End SyncLock
 
         Catch ex As Exception
 
@@ -419,7 +421,7 @@ Partial Public Class Server
             If _MailMessages.Count > 0 Then
 
                 Dim c As SortedList
-                SyncLock _MailMessages
+                SyncLock _MailLock
                     c = _MailMessages.Clone
                     _MailMessages = New SortedList
                 End SyncLock

@@ -1184,11 +1184,11 @@ Partial Public Class Server
                 Request.Method = WebRequestMethods.Ftp.UploadFile
 
                 'Copy the contents of the file to the request stream.
-                Dim RequestStream As IO.Stream = Request.GetRequestStream()
-                ' The whole array goes in one write; an empty array uploads a zero-length file.
-                RequestStream.Write(Me.Thumbnail, 0, Me.Thumbnail.Length)
-                RequestStream.Close()
-                RequestStream.Dispose()
+                Using RequestStream As IO.Stream = Request.GetRequestStream()
+                    ' The whole array goes in one write; an empty array uploads a zero-length file.
+                    RequestStream.Write(Me.Thumbnail, 0, Me.Thumbnail.Length)
+                    RequestStream.Close()
+                End Using
             Catch ex As Exception
                 ' The error is logged and swallowed; the caller gets no signal that the upload
                 ' failed.
@@ -1225,6 +1225,7 @@ Partial Public Class Server
                 ' FtpWebRequest.GetResponse throws a WebException when the server replies with an
                 ' FTP error, such as a missing file, and the Catch logs it.
                 response = request.GetResponse()
+                response.Close()
             Catch ex As Exception
                 ' Logged and swallowed, so a failed delete is invisible to the caller.
                 LogEvent("tDeleteFTPThumbnail.Delete: " & ex.Message, EventLogEntryType.Error, False, Nothing)

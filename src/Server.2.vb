@@ -198,6 +198,9 @@ Partial Public Class Server
 
     Public Sub PutFile(ByVal ConnectionID As System.Guid, ByVal playername As String, ByVal filename As String, ByVal file() As Byte) Implements IServer.PutFile
         Try
+            If Not Me.LoggedOn(ConnectionID) Then
+                Throw New Exception("You are not logged on.")
+            End If
 
             Dim playerfound As Boolean = False
             Dim h As Hashtable = _playerapplications.Clone
@@ -206,12 +209,13 @@ Partial Public Class Server
                     Dim c As ConnectionInfo = _playerapplications.Item(de.key)
                     Dim p As IPlayerApplication = c.PlayerApplication
                     If c.Name.ToLower = playername.ToLower Then
+                        ' Set after the hand-over, so a failed one leaves the player not found.
                         If c.ActiveConnection Then
-                            playerfound = True
                             p.PutFile(filename, file)
-                        Else
                             playerfound = True
+                        Else
                             _notify.Putfile(Me, c.Name, filename, file)
+                            playerfound = True
                         End If
                     End If
                 Catch
@@ -390,6 +394,9 @@ Partial Public Class Server
 
     Public Function TickerText(ByVal ConnectionID As System.Guid, ByVal tickerid As Double) As String Implements IServer.TickerText
         Try
+            If Not Me.LoggedOn(ConnectionID) Then
+                Throw New Exception("You are not logged on.")
+            End If
             If _tickertexts.Contains(tickerid) Then
                 Dim t As TickerRuntime = _tickertexts(tickerid)
                 Return t.RuntimeText

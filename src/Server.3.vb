@@ -196,7 +196,7 @@ Partial Public Class Server
 
                 Return coll
             Catch ex2 As Exception
-                LogEvent("Players RETRY: " & ex2.Message & " " & If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ""), EventLogEntryType.Error, False, Me)
+                LogEvent("Players RETRY: " & ex2.Message & " " & If(ex2.InnerException IsNot Nothing, ex2.InnerException.ToString, ""), EventLogEntryType.Error, False, Me)
             End Try
             Throw New Exception(ex.Message)
         Finally

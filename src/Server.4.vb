@@ -44,6 +44,12 @@ Partial Public Class Server
             If found = False Then
                 Throw New Exception("Player " & value.Name & " does not exist.")
             End If
+            ' As in AddPlayer, no other player may have the name, in any case.
+            For Each existingPlayer In playerList
+                If existingPlayer.DBID <> value.DBID AndAlso existingPlayer.Name.ToLower = value.Name.ToLower Then
+                    Throw New Exception("Player " & value.Name & " does already exist.")
+                End If
+            Next
 
             ' Check if the remote folder exists
             If value.RemoteFolder <> "" AndAlso System.IO.Directory.Exists(value.RemoteFolder) = False Then
@@ -355,6 +361,10 @@ Partial Public Class Server
 
         Try
 
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
+
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
 
@@ -404,6 +414,10 @@ Partial Public Class Server
     Public Sub ShutdownPlayer(ByVal ConnectionID As Guid, ByVal name As String) Implements IServer.ShutdownPlayer
 
         Try
+
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
 
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
@@ -455,6 +469,10 @@ Partial Public Class Server
 
         Try
 
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
+
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
 
@@ -504,6 +522,10 @@ Partial Public Class Server
     Public Sub RestartPlayer(ByVal ConnectionID As Guid, ByVal name As String) Implements IServer.RestartPlayer
 
         Try
+
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
 
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
@@ -555,6 +577,10 @@ Partial Public Class Server
 
         Try
 
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
+
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
 
@@ -605,6 +631,10 @@ Partial Public Class Server
 
         Try
 
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
+
             Dim enumerator As IEnumerator
             Dim ht As Hashtable
 
@@ -654,6 +684,10 @@ Partial Public Class Server
     Public Sub ExitPlayer(ByVal ConnectionID As Guid, ByVal name As String) Implements IServer.ExitPlayer
 
         Try
+
+            If LoggedOn(ConnectionID) = False Then
+                Throw New Exception("You are not logged on.")
+            End If
 
             Dim enumerator As IEnumerator
             Dim ht As Hashtable

@@ -42,6 +42,7 @@ Partial Public Class Server
 
     Public Sub SynchronizeFolder(ByVal ConnectionID As Guid, ByVal name As String) Implements IServer.SynchronizeFolder
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim ok As Boolean = False
             Dim dt As IEnumerator
             ' Enumerates a copy so players connecting or disconnecting meanwhile do not break

@@ -137,6 +137,10 @@ Partial Public Class Server
             Next
 
             If gfound = False Then Throw New Exception("Group " & value.Name & " does not exist.")
+            ' As in AddGroup, no other group may have the name, in any case.
+            For Each gr In c
+                If gr.DBID <> value.DBID AndAlso gr.Name.ToLower = value.Name.ToLower Then Throw New Exception("Group " & value.Name & " does already exists.")
+            Next
 
             cmd = New OleDbCommand
             cmd.CommandType = CommandType.Text

@@ -13,6 +13,7 @@ Partial Public Class Server
 	Public Function Playlists(ByVal ConnectionID As Guid) As Collection Implements IServer.Playlists
 		Dim tbl As DataTable
 		Try
+			If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
 			Dim playlist As New Collection
 			tbl = Database.GetDataText(_DatabaseConnstr, "tblplaylists", "select * from tblplaylists order by name")
 			For Each dr As DataRow In tbl.Rows
@@ -167,6 +168,10 @@ Partial Public Class Server
 			' Checking first reports a missing playlist by name instead of failing later at
 			' Rows(0).
 			If bFound = False Then Throw New Exception("Playlist " & value.Name & " does not exist.")
+			' As in AddPlaylist, no other playlist may have the name, in any case.
+			For Each o As Playlist In colPlaylists
+				If o.DBID <> value.DBID AndAlso o.Name.ToLower = value.Name.ToLower Then Throw New Exception("Playlist " & value.Name & " does already exists.")
+			Next
 
 			' create the command
 			cmd = New OleDbCommand
@@ -477,6 +482,9 @@ Partial Public Class Server
 						bAdd = True : filename = dr("filename")
 					ElseIf File.Exists(MappedName(dr("filename"))) = True Then
 						bAdd = True : filename = MappedName(dr("filename"))
+					ElseIf (dr("Filename") & "").ToUpper.StartsWith("HTTP://") Then
+						' Web addresses cannot be checked on disk, so they are kept as they are.
+						bAdd = True
 					Else
 						LogEvent("File " & dr("Filename") & " was not found on the server. This item is removed from the playlist.", EventLogEntryType.Warning, False, Me)
 					End If

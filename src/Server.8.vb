@@ -46,8 +46,8 @@ Partial Public Class Server
             'Check if  file even exists.
             If String.Concat(value.Filename) <> "" Then
                 LogEvent("AddPlaylistItem filename: " & value.Filename, EventLogEntryType.Information, False, Me)
-                ' Here the mapped name replaces Filename only when the name as given exists. A
-                ' name found only through its mapped form, or a URL, is stored as given.
+                ' As for a folder, a name that exists as given, or a URL, is stored as given. Only
+                ' when the mapped form exists instead is the mapped name stored.
                 If File.Exists(value.Filename) = False Then
                     LogEvent("AddPlaylistItem mapped filename: " & modFunctions.MappedName(value.Filename), EventLogEntryType.Information, False, Me)
                     If File.Exists(modFunctions.MappedName(value.Filename)) = False Then
@@ -55,10 +55,10 @@ Partial Public Class Server
                         If value.Filename.ToUpper.StartsWith("HTTP://") = False Then
                             Throw New Exception("Server cannot locate file " & value.Filename & ". Make sure path and file are visible for the server.")
                         End If
+                    Else
+                        'Make sure the path gets mapped
+                        value.Filename = modFunctions.MappedName(value.Filename)
                     End If
-                Else
-                    'Make sure the path gets mapped
-                    value.Filename = modFunctions.MappedName(value.Filename)
                 End If
             End If
 
@@ -486,8 +486,8 @@ Partial Public Class Server
             'Check if  item exists
             Dim blnexists As Boolean
             blnexists = False
-            ' Existence is checked by DBID only. The name check done in AddTicker is not repeated
-            ' here.
+            ' Existence is checked by DBID; below, as in AddTicker, no other ticker may have the
+            ' name.
             Dim mycol As Collection = Tickers(ConnectionID)
             For i As Integer = 1 To mycol.Count
                 Dim mt As Ticker = mycol(i)
@@ -498,6 +498,9 @@ Partial Public Class Server
             Next
             ' The check matches on DBID, although the message shows the Name.
             If blnexists = False Then Throw New Exception("Ticker " & value.Name & " does not exist.")
+            For Each mt As Ticker In mycol
+                If mt.DBID <> value.DBID AndAlso mt.Name.ToLower = value.Name.ToLower Then Throw New Exception("Ticker " & value.Name & " does already exists.")
+            Next
 
             mycmd = New OleDbCommand
             mycmd.CommandType = CommandType.Text

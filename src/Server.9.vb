@@ -106,6 +106,7 @@ Partial Public Class Server
 		Dim myOleDbDataTable As DataTable = Nothing
 
 		Try
+			If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
 			Dim myCollection As New Collection()
 
 			myOleDbDataTable = Database.GetDataText(_DatabaseConnstr, "tblTextMessage", "select * from tblTextMessages order by title")
@@ -408,6 +409,7 @@ Partial Public Class Server
 		Dim myOleDbDataTable As DataTable = Nothing
 
 		Try
+			If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
 			Dim myCollection As New Collection()
 
 			myOleDbDataTable = Database.GetDataText(_DatabaseConnstr, "tblTextMessageAssignments", "select * from tblTextMessageAssignments order by ID")

@@ -35,6 +35,10 @@ Partial Public Class Server
 	''' </summary>
 	Private NextArchive As Date = Now.AddMinutes(60)
 	Private _MailMessages As New SortedList
+	''' <summary>
+	''' Guards _MailMessages, which FlushMailMessages replaces while AddMail may be writing.
+	''' </summary>
+	Private ReadOnly _MailLock As New Object
 	Private _ReloadTblPlayers As Boolean = True
 	Private _CachedTblPlayers As System.Data.DataTable = Nothing
 	Private _htSettings As SortedList

@@ -31,7 +31,7 @@ Module modTicker
                 Dim DynamicVariables() As String
 
                 ' Splitting on "=" consumes the marker. The pieces are joined back with no
-                ' separator, so no "=" reaches the output.
+                ' separator, so the loop puts back each "=" that starts no variable.
                 DynamicVariables = s.Split("=")
                 For i As Double = DynamicVariables.GetLowerBound(0) To DynamicVariables.GetUpperBound(0)
                     If DynamicVariables(i).StartsWith("{VAR ") Then
@@ -54,6 +54,8 @@ Module modTicker
                                 DynamicVariables(i) = DynamicVariables(i).Replace(tickervariable, datestring)
                             End If
                         End If
+                    ElseIf i > DynamicVariables.GetLowerBound(0) Then
+                        DynamicVariables(i) = "=" & DynamicVariables(i)
                     End If
                 Next
                 ' Example: "At ={VAR NOW HH:mm}!" becomes "At 14:05!".

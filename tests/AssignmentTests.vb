@@ -77,6 +77,10 @@ Public Class AssignmentTests
             s.Console.Log.WaitFor("AssignmentChanged", Function(c) CType(c(1), IServer.Assignment).TVChannel = 7)
             Assert.Equal(Describe(stored), Describe(_fx.Client.Assignments(s.Id, s.Group.DBID).Cast(Of Server.Assignment).Single()))
 
+            ' An edit stores no playlist for a ticker assignment and no ticker for a playlist one.
+            _fx.Client.EditAssignment(s.Id, storedForPlayer)
+            Assert.Equal(1, ServerFixture.Query(ServerFixture.SystemDatabase, "SELECT * FROM TblAssignments WHERE PlaylistID IS NULL AND TickerID IS NOT NULL AND ID=" & storedForPlayer.DBID).Rows.Count)
+            Assert.Equal(1, ServerFixture.Query(ServerFixture.SystemDatabase, "SELECT * FROM TblAssignments WHERE TickerID IS NULL AND ID=" & stored.DBID).Rows.Count)
             _fx.Client.DeleteAssignment(s.Id, storedForPlayer)
             s.Console.Log.WaitFor("AssignmentDeleted", Function(c) CType(c(1), IServer.Assignment).DBID = storedForPlayer.DBID)
             Assert.Equal({stored.DBID}, _fx.Client.Assignments(s.Id).Cast(Of Server.Assignment).Select(Function(a) a.DBID))
@@ -86,9 +90,15 @@ Public Class AssignmentTests
     <Fact>
     Public Sub PlayerFormIncludesTheAssignmentsOfItsGroupsWhenAsked()
         Using s As New Scene(_fx)
-            _fx.Client.AddAssignment(s.Id, s.GroupAssignment())
+            ' A playlist assignment that names a ticker too is stored without it, and its new ID
+            ' still reaches the consoles.
+            Dim withTicker As Server.Assignment = s.GroupAssignment()
+            withTicker.Ticker = "Prices"
+            _fx.Client.AddAssignment(s.Id, withTicker)
             Assert.Empty(_fx.Client.Assignments(s.Id, s.Player.DBID, False))
-            Assert.Equal({"Floor 1"}, _fx.Client.Assignments(s.Id, s.Player.DBID, True).Cast(Of Server.Assignment).Select(Function(a) a.Group))
+            Dim stored As Server.Assignment = _fx.Client.Assignments(s.Id, s.Player.DBID, True).Cast(Of Server.Assignment).Single()
+            Assert.Equal("Floor 1", stored.Group)
+            Assert.Equal(stored.DBID, CType(s.Console.Log.WaitFor("AssignmentAdded")(1), IServer.Assignment).DBID)
         End Using
     End Sub
 

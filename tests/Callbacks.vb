@@ -151,6 +151,10 @@ Public Class PlayerCallback
     Inherits PlayerApplication
     Public ReadOnly Name As String
     Public ReadOnly Log As New Recorder
+    ''' <summary>
+    ''' When set, PutFile fails as a player with a full disk would.
+    ''' </summary>
+    Public RefuseFiles As Boolean
 
     Public Sub New(ByVal name As String)
         Me.Name = name
@@ -211,6 +215,7 @@ Public Class PlayerCallback
         Record("SynchronizeNow")
     End Sub
     Public Overrides Sub PutFile(ByVal name As String, ByVal file() As Byte)
+        If RefuseFiles Then Throw New IO.IOException("Disk full.")
         Record("PutFile", name, file)
     End Sub
     Public Overrides Sub GroupAdded(ByVal value As IServer.Group)

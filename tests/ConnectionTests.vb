@@ -55,6 +55,7 @@ Public Class ConnectionTests
     Public Sub SdkClientConnectsAndDisconnects()
         Dim id As Guid = _fx.Client.Connect("site", "sdk", False, CType(Nothing, ISDKApplication), "", Nothing)
         _fx.Client.IsAlive(id)
+        Assert.Null(_fx.Client.GetNotifications(id))
         _fx.Client.Disconnect(id)
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.IsAlive(id))
         Assert.Equal("You are not logged on.", ex.Message)
@@ -96,6 +97,16 @@ Public Class ConnectionTests
             Assert.Equal("clip.txt", put(1))
             Assert.Equal(New Byte() {1, 2, 3}, put(2))
             Assert.Throws(Of Exception)(Sub() _fx.Client.RebootPlayer(id, "nobody"))
+            Dim stranger As Guid = Guid.NewGuid
+            For Each command As Action In {Sub() _fx.Client.PutFile(stranger, "Stage", "x.txt", New Byte() {1}), Sub() _fx.Client.SynchronizeFolder(stranger, "Stage"),
+                    Sub() _fx.Client.RebootPlayer(stranger, "Stage"), Sub() _fx.Client.ShutdownPlayer(stranger, "Stage"), Sub() _fx.Client.LogoffPlayer(stranger, "Stage"),
+                    Sub() _fx.Client.RestartPlayer(stranger, "Stage"), Sub() _fx.Client.StartViewer(stranger, "Stage"), Sub() _fx.Client.StopViewer(stranger, "Stage"),
+                    Sub() _fx.Client.ExitPlayer(stranger, "Stage")}
+                Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(command).Message)
+            Next
+            ' A file that the player does not take is not reported as sent.
+            player.RefuseFiles = True
+            Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.PutFile(id, "Stage", "late.txt", New Byte() {4}))
         Finally
             _fx.Client.Disconnect(id)
             _fx.Client.Disconnect(pid)

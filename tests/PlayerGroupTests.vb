@@ -28,6 +28,10 @@ Public Class PlayerGroupTests
             Dim stored As Server.Player = _fx.FindPlayer(id, "Entrance")
             Assert.Equal("by the door", stored.Description)
             Assert.Equal(40.0, stored.SoundVolume)
+            Dim other As Server.Player = _fx.AddPlayer(id, "Exit")
+            other.Name = "ENTRANCE"
+            Assert.StartsWith("Player ENTRANCE does already", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.EditPlayer(id, other)).Message)
+            _fx.Client.DeletePlayer(id, other)
             _fx.Client.DeletePlayer(id, player)
             console.Log.WaitFor("PlayerDeleted", Function(c) CType(c(1), IServer.Player).DBID = player.DBID)
             Assert.Null(_fx.FindPlayer(id, "Entrance"))
@@ -173,6 +177,11 @@ Public Class PlayerGroupTests
             group.Description = "west"
             _fx.Client.EditGroup(id, group)
             console.Log.WaitFor("GroupChanged", Function(c) CType(c(1), IServer.Group).Description = "west")
+            _fx.Client.AddGroup(id, New Server.Group With {.Name = "Upstairs"})
+            Dim upstairs As Server.Group = _fx.Client.Groups(id).Cast(Of Server.Group).Single(Function(g) g.Name = "Upstairs")
+            upstairs.Name = "GROUND FLOOR"
+            Assert.StartsWith("Group GROUND FLOOR does already", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.EditGroup(id, upstairs)).Message)
+            _fx.Client.DeleteGroup(id, upstairs)
             Dim members As New Collection
             members.Add("One", "One")
             members.Add("Two", "Two")

@@ -48,6 +48,12 @@ Public Class PlaylistTickerTests
             _fx.Client.EditPlaylist(id, playlist)
             console.Log.WaitFor("PlaylistChanged", Function(c) CType(c(1), IServer.Playlist).Description = "all day")
             Assert.True(FindPlaylist(id, "Lobby loop").Randomize)
+            _fx.Client.AddPlaylist(id, New Server.Playlist With {.Name = "Night"})
+            Dim night As Server.Playlist = FindPlaylist(id, "Night")
+            night.Name = "LOBBY LOOP"
+            Assert.StartsWith("Playlist LOBBY LOOP does already", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.EditPlaylist(id, night)).Message)
+            _fx.Client.DeletePlaylist(id, night)
+            Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.Playlists(Guid.NewGuid)).Message)
             _fx.Client.DeletePlaylist(id, playlist)
             console.Log.WaitFor("PlaylistDeleted", Function(c) CType(c(1), IServer.Playlist).DBID = playlist.DBID)
             console.Log.WaitFor("PlaylistItemDeleted", Function(c) CType(c(1), IServer.PlayListItem).DBID = stored(1).DBID)
@@ -72,9 +78,16 @@ Public Class PlaylistTickerTests
             File.Delete(removed)
             Dim found As List(Of String) = _fx.Client.PlaylistItems(id, True).Cast(Of Server.PlaylistItem).Where(Function(i) i.PlaylistID = playlist.DBID).Select(Function(i) i.Filename).ToList()
             Assert.Equal({kept, "http://127.0.0.1/feed"}, found)
+            Assert.Equal(found, _fx.Client.PlaylistItems(id, playlist.DBID, True).Cast(Of Server.PlaylistItem).Select(Function(i) i.Filename))
             Assert.Equal(3, _fx.Client.PlaylistItems(id, playlist.DBID, False).Count)
             Assert.StartsWith("Server cannot locate file", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.AddPlaylistItem(id, New Server.PlaylistItem With {.PlaylistID = playlist.DBID, .Sequence = 4, .Filename = removed})).Message)
+            ' A file found only through a mapped drive is stored under the name it was found by.
+            _fx.Client.SaveSetting(id, "Mapped Network Drive Z", Path.GetDirectoryName(kept))
+            _fx.Client.AddPlaylistItem(id, New Server.PlaylistItem With {.PlaylistID = playlist.DBID, .Sequence = 5, .Filename = "Z:\kept.jpg"})
+            Dim mapped As Server.PlaylistItem = _fx.Client.PlaylistItems(id, playlist.DBID, False).Cast(Of Server.PlaylistItem).Single(Function(i) i.Sequence = 5)
+            Assert.Equal(kept, Path.GetFullPath(mapped.Filename))
         Finally
+            _fx.Client.SaveSetting(id, "Mapped Network Drive Z", "")
             _fx.Client.DeletePlaylist(id, playlist)
             _fx.Client.Disconnect(id)
         End Try
@@ -109,6 +122,12 @@ Public Class PlaylistTickerTests
             _fx.Client.AddTicker(id, New Server.Ticker With {.Name = "Welcome", .Mode = 1, .Font = "Arial", .Text = "Good" & vbCrLf & "morning", .RefreshRate = 60})
             Dim ticker As Server.Ticker = FindTicker(id, "Welcome")
             Assert.Equal("Good morning", _fx.Client.TickerText(id, ticker.DBID))
+            Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.TickerText(Guid.NewGuid, ticker.DBID)).Message)
+            _fx.Client.AddTicker(id, New Server.Ticker With {.Name = "Goodbye", .Mode = 1, .Font = "Arial", .Text = "Bye", .RefreshRate = 60})
+            Dim goodbye As Server.Ticker = FindTicker(id, "Goodbye")
+            goodbye.Name = "welcome"
+            Assert.StartsWith("Ticker welcome does already", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.EditTicker(id, goodbye)).Message)
+            _fx.Client.DeleteTicker(id, goodbye)
             _fx.Client.AddAssignment(id, New Server.Assignment With {.Player = "Counter", .Type = 4, .Ticker = "Welcome", .DateFrom = Today, .DateTo = Today})
             Assert.Equal(1, _fx.Client.Assignments(id, player.DBID, False).Count)
             _fx.Client.DeleteTicker(id, ticker)

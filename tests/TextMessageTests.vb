@@ -22,6 +22,7 @@ Public Class TextMessageTests
             Assert.Equal("At noon", stored.Message)
             Assert.Equal(Today.AddHours(9), stored.SendAt)
             Assert.True(stored.UserClose)
+            Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.TextMessages(Guid.NewGuid)).Message)
             stored.Message = "At one"
             _fx.Client.EditTextMessage(id, stored)
             console.Log.WaitFor("TextMessageChanged", Function(c) CType(c(1), IServer.TextMessage).Message = "At one")
@@ -48,6 +49,7 @@ Public Class TextMessageTests
             _fx.Client.AddTextMessageAssignment(id, New Server.TextMessageAssignment With {.DBID = 2, .TextMessageID = 8, .Player = "South"})
             Dim assignments As List(Of Server.TextMessageAssignment) = _fx.Client.TextMessageAssignments(id).Cast(Of Server.TextMessageAssignment).ToList()
             Assert.Equal({"North", "South"}, assignments.Select(Function(a) a.Player))
+            Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(Sub() _fx.Client.TextMessageAssignments(Guid.NewGuid)).Message)
 
             Dim before As Date = Now.AddSeconds(-1)
             _fx.Client.StatusTextMessage(pid, 8, 2)
