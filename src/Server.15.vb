@@ -289,7 +289,7 @@ Partial Public Class Server
             _UsageConnWritten += 1
 
         Catch ex As Exception
-
+            LogEvent("UsageLog: " & ex.Message, EventLogEntryType.Error, False, Me)
         Finally
 
         End Try
@@ -357,8 +357,9 @@ Partial Public Class Server
 
     Public Sub SendMail(ByVal ConnectionID As Guid, ByVal FromAddress As String, ByVal ToAddress As String, ByVal CcAddress As String, ByVal SMTPServer As String, ByVal Subject As String, ByVal Body As String, ByVal Port As Integer, ByVal RequiresAuthentication As Boolean, ByVal Username As String, ByVal Password As String, ByVal SSL As Boolean, ByVal RaiseErrors As Boolean) Implements IServer.SendMail
 
+        Dim msg As New System.Net.Mail.MailMessage
+        Dim client As System.Net.Mail.SmtpClient = Nothing
         Try
-            Dim msg As New System.Net.Mail.MailMessage
             With msg
 
                 If FromAddress <> "" Then .From = New System.Net.Mail.MailAddress(FromAddress, ccProgramGroupName)
@@ -369,7 +370,7 @@ Partial Public Class Server
                 .Body = Body
 
             End With
-            Dim client As New System.Net.Mail.SmtpClient(SMTPServer)
+            client = New System.Net.Mail.SmtpClient(SMTPServer)
             With client
 
                 .Port = Port
@@ -386,7 +387,9 @@ Partial Public Class Server
             LogEvent("SendMail error: " & ex.Message, EventLogEntryType.Error, False, Me)
             If RaiseErrors Then Throw ex
         Finally
-
+            ' Sent or not, the message and the client release what they hold.
+            msg.Dispose()
+            If client IsNot Nothing Then client.Dispose()
         End Try
     End Sub
 

@@ -101,13 +101,14 @@ Partial Public Class Server
                     Dim c As ConnectionInfo = de.value
                     Dim p As IPlayerApplication = c.PlayerApplication
                     If c.Name.ToLower = playername.ToLower Then
-                        playerfound = True
                         If c.ActiveConnection Then
                             LogDebug("SendCurrentTime " & playername & " UTC = " & Date.UtcNow)
                             p.SetSystemTime(Date.UtcNow)
                         Else
                             _notify.SetSystemTime(Me, c.Name, Date.UtcNow)
                         End If
+                        ' Set after the hand-over, so a failed one leaves the player not found.
+                        playerfound = True
                     End If
                 Catch
                 End Try
@@ -173,11 +174,12 @@ Partial Public Class Server
 
     Public Function GetFile(ByVal ConnectionID As System.Guid, ByVal FileName As String _
      , ByVal offset As Integer, ByVal count As Integer) As Byte() Implements IServer.GetFile
+        Dim f As IO.FileStream = Nothing
         Try
             If Not Me.LoggedOn(ConnectionID) Then
                 Throw New Exception("You are not logged on.")
             End If
-            Dim f As New IO.FileStream(FileName, FileMode.Open, FileAccess.Read)
+            f = New IO.FileStream(FileName, FileMode.Open, FileAccess.Read)
             Dim reader As New BinaryReader(f)
             reader.BaseStream.Position = offset
             Dim byteblock(count - 1) As Byte
@@ -193,6 +195,8 @@ Partial Public Class Server
             LogEvent("GetFile: " & FileName & " " & ex.Message, EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
         Finally
+            ' Closed here as well, for a read that failed.
+            If f IsNot Nothing Then f.Close()
         End Try
     End Function
 

@@ -202,6 +202,7 @@ Partial Public Class Server
                 If File.Exists(fn) Then File.Delete(fn)
                 ' The full path, because the image library takes the name as it is given.
                 img.Save(Path.GetFullPath(fn))
+                img.Dispose()
                 'Upload File
                 Try
                     Dim t As New tCreateFTPThumbnail
@@ -474,9 +475,10 @@ Partial Public Class Server
             ' Checked first so FileMode.Create never overwrites an existing file.
             If System.IO.File.Exists(fn) Then Throw New Exception("File " & filename & " does already exist.")
             'Save the file
-            Dim fs As New FileStream(fn, FileMode.Create)
-            fs.Write(file, 0, file.Length)
-            fs.Close()
+            Using fs As New FileStream(fn, FileMode.Create)
+                fs.Write(file, 0, file.Length)
+                fs.Close()
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -490,8 +490,7 @@ Partial Public Class Server
 				If ar.Count > 0 Then
 					Return ar
 				Else
-					' An empty queue returns Nothing rather than an empty list; an unknown ID
-					' or any error also ends with Nothing.
+					' An empty queue returns Nothing rather than an empty list.
 					Return Nothing
 				End If
 			End If
@@ -518,9 +517,10 @@ Partial Public Class Server
 				End If
 			End If
 		Catch ex As Exception
-			' Errors, including a caller that is not logged on, are only written to the debug
-			' log and never reach the caller.
+			' Errors, including a caller that is not logged on, are written to the debug log and
+			' passed on, so the caller can tell them from an empty queue.
 			LogDebug("GetNotifications: " & ex.Message)
+			Throw New Exception(ex.Message)
 		Finally
 		End Try
 	End Function

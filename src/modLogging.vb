@@ -158,6 +158,8 @@ weiter:
             objEventLog.WriteEntry(Entry, EventType)
         Catch
             WriteToEventLog = False
+        Finally
+            objEventLog.Dispose()
         End Try
 
     End Function
@@ -291,7 +293,12 @@ weiter:
                 FileClose(iLogFileNumber)
             End Try
         Catch ex As Exception
-            ' Failures outside the cleanup reach only the console.
+            ' Failures outside the cleanup reach only the console. A write that failed may have
+            ' left the file open.
+            Try
+                If iLogFileNumber > 0 Then FileClose(iLogFileNumber)
+            Catch
+            End Try
             Console.WriteLine("LogDebug error: " & ex.Message)
             ' Something is wrong here, eh?
         End Try
