@@ -415,8 +415,7 @@ Partial Public Class Server
 						bAdd = True : filename = MappedName(dr("Filename"))
 					Else
 						Dim sFile As String = dr("Filename") & ""
-						' Web addresses cannot be checked on disk, so in this overload they are
-						' kept as they are.
+						' Web addresses cannot be checked on disk, so they are kept as they are.
 						If sFile.ToUpper.StartsWith("HTTP://") Then
 							bAdd = True : filename = dr("Filename")
 						Else
