@@ -1,4 +1,3 @@
-Imports ValneRio.IPoint.Configuration
 Imports System.Collections
 Imports System.Reflection.Assembly
 Imports System.Runtime.CompilerServices

@@ -1,16 +1,10 @@
 Imports System.Data.SqlClient
-Imports ValneRio.IPoint.API
-Imports ValneRio.IPoint.API.Assignments
-Imports ValneRio.IPoint.API.Groups
 Imports microsoft.Win32
 Imports System.Drawing.Imaging
 Imports System.Drawing
 Imports System.IO
-Imports ValneRio.IPoint.API.Players
 Imports System.Threading
 Imports System.Net.Sockets
-Imports ValneRio.IPoint.API.PlayLists
-Imports ValneRio.IPoint.API.UsageReports
 
 Partial Public Class Server
     Inherits MarshalByRefObject

@@ -22,7 +22,6 @@ Imports System.Text.Encoding
 Imports System.Runtime.CompilerServices
 Imports Microsoft.VisualBasic
 Imports System.Guid
-Imports Scheduler.Schedule
 Imports Microsoft.Win32
 Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary

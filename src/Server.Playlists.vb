@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Net.Mail
 Imports system.Data.OleDb
-Imports Interfaces
 Imports System.Security.Cryptography
 Imports System.Security
 
