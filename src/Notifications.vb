@@ -40,23 +40,23 @@ Public Class Notifications
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 ' One notice per connection, because each notice may go to a different thread or a
                 ' different queue.
-                Dim nofy As New tLogServerMessage()
-                nofy.SchedulerApp = app
-                nofy.EventType = EventType
-                nofy.Message = s
+                Dim notice As New tLogServerMessage()
+                notice.SchedulerApp = app
+                notice.EventType = EventType
+                notice.Message = s
                 If conninfo.ActiveConnection Then
                     ' A thread per active connection means a slow or hung client holds up neither
                     ' the caller nor the other clients. The threads are unordered, so two notices
                     ' sent quickly to the same client can arrive in either order. New threads are
                     ' foreground by default, so a remote call that never returns keeps the process
                     ' from exiting.
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     ' The lock object is the list itself. Code that drains or clears Notifications
                     ' has to lock the same object, or an Add here can interleave with it.
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -70,17 +70,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tLogServerMessage()
-                nofy.Parent = srv
-                nofy.PlayerApp = app
-                nofy.EventType = EventType
-                nofy.Message = s
+                Dim notice As New tLogServerMessage()
+                notice.Parent = srv
+                notice.PlayerApp = app
+                notice.EventType = EventType
+                notice.Message = s
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -128,17 +128,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tLogPlayerMessage()
-                nofy.SchedulerApp = app
-                nofy.EventType = EventType
-                nofy.Player = name
-                nofy.Message = s
+                Dim notice As New tLogPlayerMessage()
+                notice.SchedulerApp = app
+                notice.EventType = EventType
+                notice.Player = name
+                notice.Message = s
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -184,20 +184,20 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tServerSettingEvent()
-                nofy.Parent = srv
+                Dim notice As New tServerSettingEvent()
+                notice.Parent = srv
                 ' Carries the whole connection rather than one app reference. Send therefore reads
                 ' SchedulerApplication and PlayerApplication at send time, and a queued notice
                 ' uses whatever the connection holds when it is finally sent.
-                nofy.conninfo = conninfo
-                nofy.Name = name
-                nofy.Value = value
+                notice.conninfo = conninfo
+                notice.Name = name
+                notice.Value = value
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -208,17 +208,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tServerSettingEvent()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Name = name
-                nofy.Value = value
+                Dim notice As New tServerSettingEvent()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Name = name
+                notice.Value = value
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -279,15 +279,15 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tIsAlive()
-                nofy.SchedulerApp = app
-                nofy.ID = id
+                Dim notice As New tIsAlive()
+                notice.SchedulerApp = app
+                notice.ID = id
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -329,15 +329,15 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlayerConnected()
-                nofy.SchedulerApp = app
-                nofy.ID = id
+                Dim notice As New tPlayerConnected()
+                notice.SchedulerApp = app
+                notice.ID = id
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -371,7 +371,7 @@ Public Class Notifications
     ''' Tells the scheduler consoles about the player with this id, using tPlayerDisconnected.
     ''' Player connections are not told.
     ''' </summary>
-    Public Sub PlayerDisonnected(ByVal id As Double)
+    Public Sub PlayerDisconnected(ByVal id As Double)
 
         Try
 
@@ -380,15 +380,15 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlayerDisconnected()
-                nofy.SchedulerApp = app
-                nofy.ID = id
+                Dim notice As New tPlayerDisconnected()
+                notice.SchedulerApp = app
+                notice.ID = id
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -429,17 +429,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlayer()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Player = value
-                nofy.Action = action
+                Dim notice As New tPlayer()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Player = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -450,17 +450,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tPlayer()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Player = value
-                nofy.Action = action
+                Dim notice As New tPlayer()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Player = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -533,17 +533,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tGroup()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Group = value
-                nofy.Action = action
+                Dim notice As New tGroup()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Group = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -554,17 +554,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tGroup()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Group = value
-                nofy.Action = action
+                Dim notice As New tGroup()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Group = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -632,17 +632,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tGroupPlayer()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.GroupPlayer = value
-                nofy.Action = action
+                Dim notice As New tGroupPlayer()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.GroupPlayer = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -653,17 +653,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tGroupPlayer()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.GroupPlayer = value
-                nofy.Action = action
+                Dim notice As New tGroupPlayer()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.GroupPlayer = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -733,17 +733,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlaylist()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Playlist = value
-                nofy.Action = action
+                Dim notice As New tPlaylist()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Playlist = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -754,17 +754,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tPlaylist()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Playlist = value
-                nofy.Action = action
+                Dim notice As New tPlaylist()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Playlist = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -832,17 +832,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlaylistItem()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.PlaylistItem = value
-                nofy.Action = action
+                Dim notice As New tPlaylistItem()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.PlaylistItem = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -853,17 +853,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tPlaylistItem()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.PlaylistItem = value
-                nofy.Action = action
+                Dim notice As New tPlaylistItem()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.PlaylistItem = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -934,20 +934,20 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlayerPlaylistInfo()
-                nofy.SchedulerApp = app
-                nofy.Player = value
-                nofy.CurrentPlaylistName = CurrentPlaylistName
-                nofy.CurrentPlaylistFilename = CurrentPlaylistFilename
-                nofy.CurrentPlaylistSequence = CurrentPlaylistSequence
-                nofy.NextPlaylistName = NextPlaylistName
-                nofy.NextPlaylistAt = NextPlaylistAt
+                Dim notice As New tPlayerPlaylistInfo()
+                notice.SchedulerApp = app
+                notice.Player = value
+                notice.CurrentPlaylistName = CurrentPlaylistName
+                notice.CurrentPlaylistFilename = CurrentPlaylistFilename
+                notice.CurrentPlaylistSequence = CurrentPlaylistSequence
+                notice.NextPlaylistName = NextPlaylistName
+                notice.NextPlaylistAt = NextPlaylistAt
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -995,17 +995,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tTicker()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Ticker = value
-                nofy.Action = action
+                Dim notice As New tTicker()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Ticker = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1016,17 +1016,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tTicker()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Ticker = value
-                nofy.Action = action
+                Dim notice As New tTicker()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Ticker = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1095,17 +1095,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tTextMessage()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.TextMessage = value
-                nofy.Action = action
+                Dim notice As New tTextMessage()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.TextMessage = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1116,17 +1116,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tTextMessage()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.TextMessage = value
-                nofy.Action = action
+                Dim notice As New tTextMessage()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.TextMessage = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1194,17 +1194,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tTextMessageAssignment()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.TextMessageAssignment = value
-                nofy.Action = action
+                Dim notice As New tTextMessageAssignment()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.TextMessageAssignment = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1215,17 +1215,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tTextMessageAssignment()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.TextMessageAssignment = value
-                nofy.Action = action
+                Dim notice As New tTextMessageAssignment()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.TextMessageAssignment = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1310,21 +1310,21 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tTickerTextChanged()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.ID = id
-                nofy.text = text
+                Dim notice As New tTickerTextChanged()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.ID = id
+                notice.text = text
                 ' Active players get the text at once on their own thread. Inactive players keep
                 ' it queued, so a player can receive several queued ticker texts in a row later.
                 If conninfo.ActiveConnection Then
                     modLogging.LogDebug("TickerTextChangedEvent 3")
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
                         modLogging.LogDebug("TickerTextChangedEvent 4")
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1375,18 +1375,18 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tPlayerThumbnail()
-                nofy.SchedulerApp = app
-                nofy.Player = value
+                Dim notice As New tPlayerThumbnail()
+                notice.SchedulerApp = app
+                notice.Player = value
                 ' Every notice holds the same array that was passed in, so the caller's buffer
                 ' stays referenced until the last queued notice is gone.
-                nofy.Thumbnail = Thumbnail
+                notice.Thumbnail = Thumbnail
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1431,17 +1431,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As ISchedulerApplication = conninfo.SchedulerApplication
-                Dim nofy As New tAssignment()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Assignment = value
-                nofy.Action = action
+                Dim notice As New tAssignment()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Assignment = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1452,17 +1452,17 @@ Public Class Notifications
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
                 Dim app As IPlayerApplication = conninfo.PlayerApplication
-                Dim nofy As New tAssignment()
-                nofy.Parent = srv
-                nofy.conninfo = conninfo
-                nofy.Assignment = value
-                nofy.Action = action
+                Dim notice As New tAssignment()
+                notice.Parent = srv
+                notice.conninfo = conninfo
+                notice.Assignment = value
+                notice.Action = action
                 If conninfo.ActiveConnection Then
-                    Dim t As New Thread(AddressOf nofy.Send)
+                    Dim t As New Thread(AddressOf notice.Send)
                     t.Start()
                 Else
                     SyncLock conninfo.Notifications
-                        conninfo.Notifications.Add(nofy)
+                        conninfo.Notifications.Add(notice)
                     End SyncLock
 
                 End If
@@ -1530,25 +1530,25 @@ Public Class Notifications
         Try
 
             Dim tmp As Hashtable = CType(_playerapplications.Clone, Hashtable)
-            Dim efp As IDictionaryEnumerator = tmp.GetEnumerator
-            While efp.MoveNext
-                Dim conninfo As Server.ConnectionInfo = CType(efp.Value, Server.ConnectionInfo)
+            Dim enumerator As IDictionaryEnumerator = tmp.GetEnumerator
+            While enumerator.MoveNext
+                Dim conninfo As Server.ConnectionInfo = CType(enumerator.Value, Server.ConnectionInfo)
                 ' ToLower uses the current culture on both sides, so case matching follows that
                 ' culture's rules.
                 If conninfo.Name.ToLower = name.ToLower Then
                     Dim app As IPlayerApplication = conninfo.PlayerApplication
-                    Dim nofy As New tSetSystemTime()
-                    nofy.Parent = srv
-                    nofy.conninfo = conninfo
+                    Dim notice As New tSetSystemTime()
+                    notice.Parent = srv
+                    notice.conninfo = conninfo
                     ' The time is fixed when the notice is built. A queued notice delivers this
                     ' same value whenever the connection becomes active, however late that is.
-                    nofy.Time = d
+                    notice.Time = d
                     If conninfo.ActiveConnection Then
-                        Dim t As New Thread(AddressOf nofy.Send)
+                        Dim t As New Thread(AddressOf notice.Send)
                         t.Start()
                     Else
                         SyncLock conninfo.Notifications
-                            conninfo.Notifications.Add(nofy)
+                            conninfo.Notifications.Add(notice)
                         End SyncLock
 
                     End If
@@ -1586,29 +1586,29 @@ Public Class Notifications
     ''' Sends a whole file, held in memory, to the player connections whose Name equals name,
     ''' ignoring case. Every match gets it, and a Nothing name sends nothing.
     ''' </summary>
-    Public Sub Putfile(ByVal srv As Server, ByVal name As String, ByVal filename As String, ByVal file As Byte())
+    Public Sub PutFile(ByVal srv As Server, ByVal name As String, ByVal filename As String, ByVal file As Byte())
 
         Try
 
             Dim tmp As Hashtable = CType(_playerapplications.Clone, Hashtable)
-            Dim efp As IDictionaryEnumerator = tmp.GetEnumerator
-            While efp.MoveNext
-                Dim conninfo As Server.ConnectionInfo = CType(efp.Value, Server.ConnectionInfo)
+            Dim enumerator As IDictionaryEnumerator = tmp.GetEnumerator
+            While enumerator.MoveNext
+                Dim conninfo As Server.ConnectionInfo = CType(enumerator.Value, Server.ConnectionInfo)
                 If conninfo.Name.ToLower = name.ToLower Then
                     Dim app As IPlayerApplication = conninfo.PlayerApplication
-                    Dim nofy As New tPutFile()
-                    nofy.Parent = srv
-                    nofy.conninfo = conninfo
-                    nofy.FileName = filename
+                    Dim notice As New tPutFile()
+                    notice.Parent = srv
+                    notice.conninfo = conninfo
+                    notice.FileName = filename
                     ' All matching notices share the one array passed in. A queued notice keeps
                     ' the whole file in memory until it is sent or discarded.
-                    nofy.File = file
+                    notice.File = file
                     If conninfo.ActiveConnection Then
-                        Dim t As New Thread(AddressOf nofy.Send)
+                        Dim t As New Thread(AddressOf notice.Send)
                         t.Start()
                     Else
                         SyncLock conninfo.Notifications
-                            conninfo.Notifications.Add(nofy)
+                            conninfo.Notifications.Add(notice)
                         End SyncLock
 
                     End If
@@ -1621,7 +1621,7 @@ Public Class Notifications
     End Sub
 
     ''' <summary>
-    ''' Notice built by Putfile. A failure is reported through Parent.SendErrorOnPlayer with the
+    ''' Notice built by PutFile. A failure is reported through Parent.SendErrorOnPlayer with the
     ''' connection name.
     ''' </summary>
     <Serializable()> Public Class tPutFile

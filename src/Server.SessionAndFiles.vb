@@ -54,7 +54,7 @@ Partial Public Class Server
                 LogEvent("Player " & p & " disconnected", EventLogEntryType.Information, True, Me)
                 _alivetimestamps.Remove(ConnectionID)
                 Try
-                    _notify.PlayerDisonnected(GetPlayerID(p))
+                    _notify.PlayerDisconnected(GetPlayerID(p))
                 Catch
                 End Try
             ElseIf _sdkapplications.Contains(ConnectionID) Then
@@ -218,7 +218,7 @@ Partial Public Class Server
                             p.PutFile(filename, file)
                             playerfound = True
                         Else
-                            _notify.Putfile(Me, c.Name, filename, file)
+                            _notify.PutFile(Me, c.Name, filename, file)
                             playerfound = True
                         End If
                     End If
