@@ -183,7 +183,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tServerSettingEvent()
                 notice.Parent = srv
                 ' Carries the whole connection rather than one app reference. Send therefore reads
@@ -207,7 +206,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tServerSettingEvent()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -428,7 +426,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tPlayer()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -449,7 +446,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tPlayer()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -532,7 +528,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tGroup()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -553,7 +548,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tGroup()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -631,7 +625,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tGroupPlayer()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -652,7 +645,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tGroupPlayer()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -732,7 +724,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tPlaylist()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -753,7 +744,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tPlaylist()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -831,7 +821,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tPlaylistItem()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -852,7 +841,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tPlaylistItem()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -994,7 +982,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tTicker()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1015,7 +1002,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tTicker()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1094,7 +1080,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tTextMessage()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1115,7 +1100,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tTextMessage()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1193,7 +1177,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tTextMessageAssignment()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1214,7 +1197,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tTextMessageAssignment()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1309,7 +1291,6 @@ Public Class Notifications
             modLogging.LogDebug("TickerTextChangedEvent 2")
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tTickerTextChanged()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1430,7 +1411,6 @@ Public Class Notifications
             Dim d As IDictionaryEnumerator = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As ISchedulerApplication = conninfo.SchedulerApplication
                 Dim notice As New tAssignment()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1451,7 +1431,6 @@ Public Class Notifications
             d = tmp.GetEnumerator
             While d.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(d.Value, Server.ConnectionInfo)
-                Dim app As IPlayerApplication = conninfo.PlayerApplication
                 Dim notice As New tAssignment()
                 notice.Parent = srv
                 notice.conninfo = conninfo
@@ -1536,7 +1515,6 @@ Public Class Notifications
                 ' ToLower uses the current culture on both sides, so case matching follows that
                 ' culture's rules.
                 If conninfo.Name.ToLower = name.ToLower Then
-                    Dim app As IPlayerApplication = conninfo.PlayerApplication
                     Dim notice As New tSetSystemTime()
                     notice.Parent = srv
                     notice.conninfo = conninfo
@@ -1595,7 +1573,6 @@ Public Class Notifications
             While enumerator.MoveNext
                 Dim conninfo As Server.ConnectionInfo = CType(enumerator.Value, Server.ConnectionInfo)
                 If conninfo.Name.ToLower = name.ToLower Then
-                    Dim app As IPlayerApplication = conninfo.PlayerApplication
                     Dim notice As New tPutFile()
                     notice.Parent = srv
                     notice.conninfo = conninfo

@@ -256,7 +256,6 @@ Partial Public Class Server
         Dim objJRO As Object
         Dim cnActive As OleDb.OleDbConnection
         Dim strOldDB As String
-        Dim strNewDB As String
         Dim strBackupDB As String
         Dim strNewConnString As String
         Dim strOldConnString As String

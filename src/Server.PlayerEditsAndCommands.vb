@@ -374,9 +374,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -428,9 +426,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -482,9 +478,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -536,9 +530,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -590,9 +582,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -644,9 +634,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True
@@ -698,9 +686,7 @@ Partial Public Class Server
 
             Do While enumerator.MoveNext
                 Try
-                    Dim playerapplication As IPlayerApplication
                     Dim conninfo As ConnectionInfo = CType(enumerator.Current.value, ConnectionInfo)
-                    playerapplication = conninfo.PlayerApplication
 
                     If conninfo.Name.ToLower = name.ToLower Then
                         found = True

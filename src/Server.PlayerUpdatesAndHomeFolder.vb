@@ -51,7 +51,6 @@ Partial Public Class Server
             While dt.MoveNext
                 Try
                     Dim ci As ConnectionInfo = dt.Current.value
-                    Dim pl As IPlayerApplication = ci.PlayerApplication
                     ' Names compare case-insensitively, and every matching connection is
                     ' notified, not just the first.
                     If ci.Name.ToLower = name.ToLower Then

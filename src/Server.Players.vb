@@ -81,8 +81,6 @@ Partial Public Class Server
                     player.ScreenHeight = CType(row("ScreenHeight"), Integer)
                 End If
 
-                Dim sPassword As String = ""
-
                 If System.IO.Directory.Exists(row("remotefolder") & "") Then
                     player.RemoteFolder = row("remotefolder") & ""
                 ElseIf System.IO.Directory.Exists(MappedName(row("remotefolder") & "")) Then
@@ -172,8 +170,6 @@ Partial Public Class Server
                         player.ScreenHeight = CType(row("ScreenHeight"), Integer)
                     End If
 
-                    Dim sPassword As String = ""
-
                     If System.IO.Directory.Exists(row("remotefolder") & "") Then
                         player.RemoteFolder = row("remotefolder") & ""
                     ElseIf System.IO.Directory.Exists(MappedName(row("remotefolder") & "")) Then
@@ -225,7 +221,6 @@ Partial Public Class Server
                 Dim TableApplications As Hashtable = CType(_playerapplications.Clone, Hashtable)
                 For Each entry In TableApplications
                     Dim info As ConnectionInfo = entry.value
-                    Dim playerapplication As IPlayerApplication = info.PlayerApplication
                     If info.Name.Contains("/") = False Then
                         If info.Name.ToLower <> value.Name.ToLower Then
                             iCount = iCount + 1

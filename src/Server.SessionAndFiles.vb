@@ -34,15 +34,12 @@ Partial Public Class Server
             Dim p As String = ""
             If _schedulerapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _schedulerapplications.Item(ConnectionID)
-                Dim n As ISchedulerApplication = c.SchedulerApplication
                 p = c.Name
             ElseIf _playerapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _playerapplications.Item(ConnectionID)
-                Dim p2 As IPlayerApplication = c.PlayerApplication
                 p = c.Name
             ElseIf _sdkapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _sdkapplications.Item(ConnectionID)
-                Dim n As ISDKApplication = c.SDKApplication
                 p = c.Name
             End If
             If _schedulerapplications.Contains(ConnectionID) Then
@@ -138,7 +135,6 @@ Partial Public Class Server
                 ' if the client is a player, then notify that it is alive
                 If _playerapplications.Contains(ConnectionID) Then
                     Dim c As ConnectionInfo = _playerapplications.Item(ConnectionID)
-                    Dim p As IPlayerApplication = c.PlayerApplication
                     Dim playername As String = c.Name
                     Dim allplayers As Collection = Me.Players(ConnectionID)
                     LogDebug("IsAlive " & ConnectionID.ToString & " Player " & c.Name)

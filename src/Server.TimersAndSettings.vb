@@ -236,7 +236,6 @@ Implements IServer
                                 SyncLock _schedulerapplications
                                     If _schedulerapplications.Contains(ii.Current.key) = True Then
                                         Dim cinfo As ConnectionInfo = _schedulerapplications(ii.Current.key)
-                                        Dim schedulerapplication As ISchedulerApplication = cinfo.SchedulerApplication
                                         _schedulerapplications.Remove(ii.Current.key)
                                         LogEvent("Scheduler " & cinfo.Name & " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                     End If
@@ -245,7 +244,6 @@ Implements IServer
                                 SyncLock _playerapplications
                                     If _playerapplications.Contains(ii.Current.key) = True Then
                                         Dim cinfo As ConnectionInfo = _playerapplications(ii.Current.key)
-                                        Dim playerapplication As IPlayerApplication = cinfo.PlayerApplication
                                         _playerapplications.Remove(ii.Current.key)
                                         LogEvent("Player " & cinfo.Name & " removed from list due to inactivity. Last alive signal: " & d.ToLocalTime.ToString & ". ", EventLogEntryType.Information, True, Me)
                                     End If
@@ -254,7 +252,6 @@ Implements IServer
                                 SyncLock _sdkapplications
                                     If _sdkapplications.Contains(ii.Current.key) = True Then
                                         Dim cinfo As ConnectionInfo = _sdkapplications(ii.Current.key)
-                                        Dim sdkapplication As ISDKApplication = cinfo.SDKApplication
                                         _sdkapplications.Remove(ii.Current.key)
                                         LogEvent("SDK " & cinfo.Name & " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                     End If
@@ -288,7 +285,6 @@ Implements IServer
     ' Broadcast current time
     Private Sub _tmrCurrentTime_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrCurrentTime.Elapsed
         Dim ii As IEnumerator
-        Dim playerapplication As IPlayerApplication
         Dim cinfo As ConnectionInfo
         Dim alivecopy As Hashtable
 
@@ -304,7 +300,6 @@ Implements IServer
                     ii = alivecopy.GetEnumerator
                     Do While ii.MoveNext
                         cinfo = ii.Current.value
-                        playerapplication = cinfo.PlayerApplication
                         ' Each player has its own Try, so one failed send is logged and the
                         ' remaining players are still served.
                         Try

@@ -668,7 +668,6 @@ Partial Public Class Server
 
             For Each item In t
                 conninfo = item.value
-                Dim papplication As IPlayerApplication = conninfo.PlayerApplication
                 If conninfo.Name.ToLower = PlayerName.ToLower Then
                     LogDebug("SendErrorOnPlayer " & PlayerName & " player found")
                     If _playerapplications.Contains(item.key) Then

@@ -171,7 +171,6 @@ Partial Public Class Server
 			_tmrCurrentTime = New System.Timers.Timer
 			With _tmrCurrentTime
 				.AutoReset = False
-				Dim timenow As Date = Now
 				' if you start the server very soon after the change of day, the timer is not started at 0.
 				.Interval = 60000 ' 60 seconds
 				.Start()
