@@ -103,7 +103,6 @@ Partial Public Class Server
                     drNew.Item("MMSWidth") = assignment.MMSWidth
                     drNew.Item("MMSHeight") = assignment.MMSHeight
                     drNew.Item("MMSChannel") = assignment.MMSChannel
-                    drNew.Item("MMSChannel") = assignment.MMSChannel
                     dtNew.Rows.Add(drNew)
 
                     taNew.Update(dtNew)
@@ -254,7 +253,6 @@ Partial Public Class Server
 #Region "Server.Private - Database"
     Private Function CompactDB(ByVal DbName As String) As Boolean
         Dim objJRO As Object
-        Dim cnActive As OleDb.OleDbConnection
         Dim strOldDB As String
         Dim strBackupDB As String
         Dim strNewConnString As String
@@ -263,7 +261,6 @@ Partial Public Class Server
 
         Try
             objJRO = CreateObject("JRO.JetEngine")
-            cnActive = New OleDb.OleDbConnection
             strOldConnString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName & ";"
             strOldDB = Path.GetDirectoryName(DbName) & "\" & "compacted_" & Path.GetFileName(DbName)
             strBackupDB = Path.GetDirectoryName(DbName) & "\" & "backup_" & Path.GetFileName(DbName)

@@ -277,12 +277,7 @@ Partial Public Class Server
     ''' gives -1, unknown name throws. Unlike the other lookups, failures here are not logged.
     ''' </summary>
     Private Function GetPlayerID(ByVal Name As String) As Double
-        Dim cmd As OleDb.OleDbCommand
-        Dim da As OleDb.OleDbDataAdapter
-        Dim tbl As DataTable
         Try
-            cmd = New OleDb.OleDbCommand
-            cmd.CommandType = CommandType.Text
             If (Name Is Nothing OrElse Name.Length = 0) Then
                 Return -1
             End If
@@ -301,19 +296,6 @@ Partial Public Class Server
             Return row(0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
-        Finally
-            Try
-                If tbl IsNot Nothing Then tbl.Dispose()
-            Catch exi As Exception
-            End Try
-            Try
-                If cmd IsNot Nothing Then cmd.Dispose()
-            Catch exi As Exception
-            End Try
-            Try
-                If da IsNot Nothing Then da.Dispose()
-            Catch exi As Exception
-            End Try
         End Try
     End Function
     ''' <summary>
@@ -321,12 +303,7 @@ Partial Public Class Server
     ''' a value equal to 0 returns "", while an unknown ID throws.
     ''' </summary>
     Private Function GetPlayerName(ByVal ID As String) As String
-        Dim cmd As OleDb.OleDbCommand
-        Dim da As OleDb.OleDbDataAdapter
-        Dim tbl As DataTable
         Try
-            cmd = New OleDb.OleDbCommand
-            cmd.CommandType = CommandType.Text
             If (ID Is Nothing OrElse ID = 0) Then
                 Return ""
             End If
@@ -344,19 +321,6 @@ Partial Public Class Server
         Catch ex As Exception
             LogEvent("GetPlayerName: " & ex.Message, EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
-        Finally
-            Try
-                If tbl IsNot Nothing Then tbl.Dispose()
-            Catch exi As Exception
-            End Try
-            Try
-                If cmd IsNot Nothing Then cmd.Dispose()
-            Catch exi As Exception
-            End Try
-            Try
-                If da IsNot Nothing Then da.Dispose()
-            Catch exi As Exception
-            End Try
         End Try
     End Function
     ''' <summary>

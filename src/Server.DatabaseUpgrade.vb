@@ -500,7 +500,7 @@ Partial Public Class Server
                         Case 1
                             _data.RuntimeText = _ticker.Text & ""
                         Case 2
-                            _data.RuntimeText = CStr(GetDatabaseTickerText(_ticker.Name, _ticker.Database, _ticker.DataObject, _ticker.DataField, _ticker.RecordSeparator) & "")
+                            _data.RuntimeText = GetDatabaseTickerText(_ticker.Name, _ticker.Database, _ticker.DataObject, _ticker.DataField, _ticker.RecordSeparator) & ""
                     End Select
 
                     ' Appending "" makes RuntimeText a string even when OneLineText returns

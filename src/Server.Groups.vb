@@ -364,10 +364,9 @@ Partial Public Class Server
                 Dim gp As New GroupPlayer
 
                 gp.DBID = CDbl(dr.Item("ID"))
-                ' Appending "" turns a DBNull into an empty string before CStr, which would
-                ' otherwise throw.
-                gp.Group = CStr(dr.Item("Group") & "")
-                gp.Player = CStr(dr.Item("Player") & "")
+                ' Appending "" turns a DBNull into an empty string.
+                gp.Group = dr.Item("Group") & ""
+                gp.Player = dr.Item("Player") & ""
 
                 GroupPlayers.Add(gp)
             Next
@@ -405,8 +404,8 @@ Partial Public Class Server
                 Dim gp As New GroupPlayer
 
                 gp.DBID = CDbl(dr.Item("ID"))
-                gp.Group = CStr(dr.Item("Group") & "")
-                gp.Player = CStr(dr.Item("Player") & "")
+                gp.Group = dr.Item("Group") & ""
+                gp.Player = dr.Item("Player") & ""
 
                 GroupPlayers.Add(gp)
             Next

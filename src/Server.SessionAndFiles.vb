@@ -178,13 +178,8 @@ Partial Public Class Server
             f = New IO.FileStream(FileName, FileMode.Open, FileAccess.Read)
             Dim reader As New BinaryReader(f)
             reader.BaseStream.Position = offset
-            Dim byteblock(count - 1) As Byte
-            byteblock = reader.ReadBytes(count)
-
-            Dim stream As New MemoryStream(byteblock)
-            Dim t() As Byte = stream.ToArray
+            Dim t() As Byte = reader.ReadBytes(count)
             f.Close()
-            stream.Close()
 
             Return t
         Catch ex As Exception

@@ -273,8 +273,7 @@ Implements IServer
                 End If
             End SyncLock
         Catch ex As Exception
-            Dim DebugMsg As String = "Connections timer error: " & ex.Message
-            LogDebug(DebugMsg)
+            LogDebug("Connections timer error: " & ex.Message)
         Finally
             ' The restart is in Finally, so the connection check keeps running even after a failed
             ' pass.
@@ -294,8 +293,7 @@ Implements IServer
                 ' runs do not break the loop.
                 alivecopy = _playerapplications.Clone
                 If alivecopy.Count > 0 Then
-                    Dim DebugMsg As String = "Broadcasting current time to players"
-                    LogDebug(DebugMsg)
+                    LogDebug("Broadcasting current time to players")
 
                     ii = alivecopy.GetEnumerator
                     Do While ii.MoveNext
@@ -305,16 +303,14 @@ Implements IServer
                         Try
                             ' Send message
                             If cinfo.Name.ToLower <> My.Computer.Name.ToLower Then
-                                DebugMsg = "Broadcasting current time to player " & cinfo.Name
-                                LogDebug(DebugMsg)
+                                LogDebug("Broadcasting current time to player " & cinfo.Name)
                                 SendCurrentTime(cinfo.Name)
                             End If
                         Catch ex As Exception
                             LogEvent("Broadcasting current time to player " & cinfo.Name & " failed. " & ex.Message, EventLogEntryType.Error, False, Me)
                         End Try
                     Loop
-                    DebugMsg = "Broadcast done"
-                    LogDebug(DebugMsg)
+                    LogDebug("Broadcast done")
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -482,9 +478,6 @@ Implements IServer
         Dim found As Boolean
 
         Try
-            cm = New OleDbCommand
-            cm.CommandType = CommandType.Text
-
             If Name Is Nothing OrElse Name.Length = 0 Then
                 Exit Sub
             End If

@@ -317,7 +317,6 @@ Partial Public Class Server
     Public Function GetUsage(ByVal ConnectionID As Guid, ByVal Players() As String, ByVal Types() As Double, ByVal Start As Date, ByVal [Stop] As Date) As DataTable Implements IServer.GetUsage
         If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
         [Stop] = [Stop].AddDays(1)
-        Dim dt As DataTable
 
         Dim strSQL As String = "SELECT * FROM TblUsage "
 
@@ -351,8 +350,7 @@ Partial Public Class Server
 
         strSQL &= " ORDER BY Player, Start"
 
-        dt = GetDataText(_UsageConnstr, "tblusage", strSQL)
-        Return dt
+        Return GetDataText(_UsageConnstr, "tblusage", strSQL)
     End Function
 
     Public Sub SendMail(ByVal ConnectionID As Guid, ByVal FromAddress As String, ByVal ToAddress As String, ByVal CcAddress As String, ByVal SMTPServer As String, ByVal Subject As String, ByVal Body As String, ByVal Port As Integer, ByVal RequiresAuthentication As Boolean, ByVal Username As String, ByVal Password As String, ByVal SSL As Boolean, ByVal RaiseErrors As Boolean) Implements IServer.SendMail
@@ -672,8 +670,7 @@ Partial Public Class Server
                     LogDebug("SendErrorOnPlayer " & PlayerName & " player found")
                     If _playerapplications.Contains(item.key) Then
                         _playerapplications.Remove(item.key)
-                        Dim strLog As String = "Player " & conninfo.Name & " removed from list due to send error. "
-                        LogEvent(strLog, EventLogEntryType.Information, True, Me)
+                        LogEvent("Player " & conninfo.Name & " removed from list due to send error. ", EventLogEntryType.Information, True, Me)
                     End If
                 End If
             Next

@@ -190,7 +190,6 @@ weiter:
     ' Procedure for appending lines to logfile (uses 'mLogFolder', creates if not existent).
     Public Sub LogDebug(ByRef LogMsg As String)
         Dim iLogFileNumber As Integer
-        Dim sLogFile As String
         Dim dCleanUpTime As Date
         Dim sCleanUpName As String
         Dim Files() As String
@@ -209,8 +208,6 @@ weiter:
             Static mLogFolder As String = ""
             ' Determine logfile name and create folder if it doesn't exist yet.
 
-            sLogFile = LogFile()
-
             ' Clean up old logfiles once a day
             Static mLogCleanUpTime As Date = Now
 
@@ -221,12 +218,6 @@ weiter:
                 If Not IO.Directory.Exists(mLogFolder) Then
                     IO.Directory.CreateDirectory(mLogFolder)
                 End If
-            End If
-
-            Static LogFirstRun As Boolean = True
-
-            If LogFirstRun Then
-                LogFirstRun = False
             End If
 
             ' One file number serves every open and close below; LogFile() is evaluated anew each
