@@ -82,7 +82,7 @@ Public Class FileUsageMailTests
             Dim rows As DataTable = Nothing
             For attempt As Integer = 1 To 50
                 rows = _fx.Client.GetUsage(id, {"Usage A"}, {1.0}, Today, Today)
-                If CDate(rows.Rows(1)("Stop")) >= closing Then Exit For
+                If CDate(rows.Rows(1)("Stop")) <> start.AddMinutes(6) Then Exit For
                 Threading.Thread.Sleep(100)
             Next
             Assert.InRange(CDate(rows.Rows(1)("Stop")), closing, Now.AddSeconds(1))
