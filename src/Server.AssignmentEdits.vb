@@ -130,10 +130,10 @@ Partial Public Class Server
             Dim PlayerID As Double = GetPlayerID(value.Player)
             Dim TickerID As Double = GetTickerID(value.Ticker)
             Dim PlaylistID As Double
-            If value.Type = 1 Then
+            If value.Type = AssignmentType.VideoPlaylist Then
                 PlaylistID = GetPlaylistID(value.Playlist)
             End If
-            If value.Type = 2 Then
+            If value.Type = AssignmentType.AudioPlaylist Then
                 PlaylistID = GetPlaylistID(value.Playlist)
             End If
 
@@ -165,13 +165,13 @@ Partial Public Class Server
                 row("PlayerID") = PlayerID
             End If
             row("Type") = value.Type
-            If value.Type = 1 Then
+            If value.Type = AssignmentType.VideoPlaylist Then
                 row("PlaylistID") = PlaylistID
             End If
-            If value.Type = 2 Then
+            If value.Type = AssignmentType.AudioPlaylist Then
                 row("PlaylistID") = PlaylistID
             End If
-            If value.Type = 4 Then
+            If value.Type = AssignmentType.Ticker Then
                 row("TickerID") = TickerID
             End If
             row("Priority") = value.Priority
@@ -234,8 +234,8 @@ Partial Public Class Server
             Else
                 sql = sql & " AND PlayerID=" & PlayerID
             End If
-            ' For any Type but 4 the column was left unset above, so it is matched as IS NULL.
-            If value.Type <> 4 Then
+            ' For any Type but Ticker the column was left unset above, so it is matched as IS NULL.
+            If value.Type <> AssignmentType.Ticker Then
                 sql = sql & " AND TickerID IS NULL"
             Else
                 sql = sql & " AND TickerID=" & TickerID
@@ -355,10 +355,10 @@ Partial Public Class Server
             Dim PlayerID As Double = GetPlayerID(value.Player)
             Dim TickerID As Double = GetTickerID(value.Ticker)
             Dim PlaylistID As Double
-            If value.Type = 1 Then
+            If value.Type = AssignmentType.VideoPlaylist Then
                 PlaylistID = GetPlaylistID(value.Playlist)
             End If
-            If value.Type = 2 Then
+            If value.Type = AssignmentType.AudioPlaylist Then
                 PlaylistID = GetPlaylistID(value.Playlist)
             End If
 
@@ -405,10 +405,10 @@ Partial Public Class Server
             Else
                 row("PlayerID") = PlayerID
             End If
-            ' As in AddAssignment, PlaylistID is kept only for Type 1 or 2 and TickerID only for
-            ' Type 4; otherwise the column is NULL.
-            If value.Type = 1 Or value.Type = 2 Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
-            If value.Type = 4 Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
+            ' As in AddAssignment, PlaylistID is kept only for a video or audio playlist and TickerID
+            ' only for a ticker; otherwise the column is NULL.
+            If value.Type = AssignmentType.VideoPlaylist Or value.Type = AssignmentType.AudioPlaylist Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
+            If value.Type = AssignmentType.Ticker Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
             row("Type") = value.Type
             row("Priority") = value.Priority
             row("DateFrom") = value.DateFrom

@@ -493,13 +493,13 @@ Partial Public Class Server
                     Dim _data As New TickerRuntime
                     _data.DBID = _ticker.DBID
                     _data.Ticker = _ticker
-                    ' Mode 1 uses the ticker's fixed text and mode 2 reads external data. Any
+                    ' FixedText uses the ticker's own text and DatabaseText reads external data. Any
                     ' other mode leaves RuntimeText as Nothing, and the line below turns it
                     ' into an empty string.
                     Select Case _ticker.Mode
-                        Case 1
+                        Case TickerDisplayMode.FixedText
                             _data.RuntimeText = _ticker.Text & ""
-                        Case 2
+                        Case TickerDisplayMode.DatabaseText
                             _data.RuntimeText = GetDatabaseTickerText(_ticker.Name, _ticker.Database, _ticker.DataObject, _ticker.DataField, _ticker.RecordSeparator) & ""
                     End Select
 

@@ -126,10 +126,10 @@ Partial Public Class Server
 
             ' Checken of de thumbnail moet worden verwijderd
             Select Case GetSetting(_SystemGuid, "FTP upload mode")
-                Case "2"
+                Case CStr(FTPUploadPlayersMode.All)
                     DeleteThumbnailFile(ConnectionID, value)
 
-                Case "3"
+                Case CStr(FTPUploadPlayersMode.UsePlayerSettings)
                     If value.FTPUpload = True Then
                         DeleteThumbnailFile(ConnectionID, value)
                     End If
@@ -316,10 +316,10 @@ Partial Public Class Server
 
             ' Checken of de thumbnail moet worden verwijderd
             Select Case GetSetting(_SystemGuid, "FTP upload mode")
-                Case "2"
+                Case CStr(FTPUploadPlayersMode.All)
                     DeleteThumbnailFile(ConnectionID, value)
 
-                Case "3"
+                Case CStr(FTPUploadPlayersMode.UsePlayerSettings)
                     If value.FTPUpload = True Then
                         DeleteThumbnailFile(ConnectionID, value)
                     End If

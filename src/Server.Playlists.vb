@@ -261,11 +261,11 @@ Partial Public Class Server
 			' first, delete all assignments for this playlist
 			Dim colAssignments As Collection = Assignments(ConnectionID)
 			For Each a As Assignment In colAssignments
-				If a.Type = 1 Then
+				If a.Type = AssignmentType.VideoPlaylist Then
 					If value.Name = a.Playlist Then
 						DeleteAssignment(ConnectionID, a)
 					End If
-				ElseIf a.Type = 2 Then
+				ElseIf a.Type = AssignmentType.AudioPlaylist Then
 					If value.Name = a.Playlist Then
 						DeleteAssignment(ConnectionID, a)
 					End If

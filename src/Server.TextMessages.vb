@@ -38,7 +38,7 @@ Partial Public Class Server
 
 			' loop assignments and remove ticker from assignments
 			For Each myAssignment As Assignment In Assignments(ConnectionID)
-				If myAssignment.Type = 4 Then
+				If myAssignment.Type = AssignmentType.Ticker Then
 					If value.Name = myAssignment.Ticker Then
 						' delete assignment
 						DeleteAssignment(ConnectionID, myAssignment)

@@ -231,9 +231,9 @@ Partial Public Class Server
                     If trt.NextRefresh <= Now Then
                         Dim oldText As String = trt.RuntimeText & ""
                         Select Case trt.Ticker.Mode
-                            Case 1
+                            Case TickerDisplayMode.FixedText
                                 trt.RuntimeText = trt.Ticker.Text & ""
-                            Case 2
+                            Case TickerDisplayMode.DatabaseText
                                 trt.RuntimeText = GetDatabaseTickerText(trt.Ticker.Name, trt.Ticker.Database, trt.Ticker.DataObject, trt.Ticker.DataField, trt.Ticker.RecordSeparator)
                         End Select
                         trt.RuntimeText = OneLineText(trt.RuntimeText) & ""
