@@ -13,8 +13,8 @@ Partial Public Class Server
 #Region "Server.Private - Archive"
 
     Private Sub ArchiveMoveData(ByVal value As Double)
-        Dim objAss As Collection
-        objAss = Assignments(_SystemGuid)
+        Dim allAssignments As Collection
+        allAssignments = Assignments(_SystemGuid)
         Dim assignment As Assignment
         Dim lnggroupID As Double
         Dim lngPlayerID As Double
@@ -26,7 +26,7 @@ Partial Public Class Server
         Dim drNew As DataRow
         Dim StartTime As DateTime
         Try
-            For Each assignment In objAss
+            For Each assignment In allAssignments
                 ' value is a number of days; only assignments whose DateTo lies more than that
                 ' many days before today are archived.
                 If assignment.DateTo < (Today().AddDays(-value)) Then

@@ -246,52 +246,52 @@ Partial Public Class Server
 
                             _OK = False
                             Dim _upgradecommand As OleDbCommand
-                            Dim _dda As OleDbDataAdapter
-                            Dim _ddt As New DataTable
-                            Dim _ddc As New OleDbCommand
-                            Dim _ddb As OleDbCommandBuilder
-                            _ddc.CommandType = CommandType.Text
-                            _ddc.CommandText = "select * from tbltickers"
+                            Dim _tickerAdapter As OleDbDataAdapter
+                            Dim _tickerTable As New DataTable
+                            Dim _tickerCommand As New OleDbCommand
+                            Dim _tickerBuilder As OleDbCommandBuilder
+                            _tickerCommand.CommandType = CommandType.Text
+                            _tickerCommand.CommandText = "select * from tbltickers"
                             ' The adapter uses its own connection and opens and closes it
                             ' itself. This keeps it apart from _dbconn, which is open at this
                             ' point.
-                            _ddc.Connection = New OleDbConnection(_DatabaseConnstr)
-                            _dda = New OleDbDataAdapter(_ddc)
+                            _tickerCommand.Connection = New OleDbConnection(_DatabaseConnstr)
+                            _tickerAdapter = New OleDbDataAdapter(_tickerCommand)
                             ' Update uses the UPDATE statement this builder generates, which
                             ' needs the primary key on ID created for TblTickers in step 6.
                             ' The brackets are needed because the Text, Size and Database
                             ' columns are reserved words, and step 6 brackets them too.
-                            _ddb = New OleDbCommandBuilder(_dda)
-                            _ddb.QuotePrefix = "["
-                            _ddb.QuoteSuffix = "]"
-                            _ddt = New DataTable
-                            _dda.Fill(_ddt)
-                            For Each _ddr As DataRow In _ddt.Rows()
+                            _tickerBuilder = New OleDbCommandBuilder(_tickerAdapter)
+                            _tickerBuilder.QuotePrefix = "["
+                            _tickerBuilder.QuoteSuffix = "]"
+                            _tickerTable = New DataTable
+                            _tickerAdapter.Fill(_tickerTable)
+                            For Each _tickerRow As DataRow In _tickerTable.Rows()
                                 ' This step treats stored colours as Win32 integers
                                 ' (0x00BBGGRR) and rewrites them as HTML strings. For example,
                                 ' 255 becomes "#FF0000". Empty and null values are skipped
                                 ' through the & "". A value that is not a number makes CInt
                                 ' throw, and the empty Catch leaves that value unchanged.
-                                If _ddr("Backcolor") & "" <> "" Then
+                                If _tickerRow("Backcolor") & "" <> "" Then
                                     Try
                                         Dim _c As System.Drawing.Color
-                                        _c = System.Drawing.ColorTranslator.FromWin32(CInt(_ddr("BackColor")))
-                                        _ddr("BackColor") = System.Drawing.ColorTranslator.ToHtml(_c)
+                                        _c = System.Drawing.ColorTranslator.FromWin32(CInt(_tickerRow("BackColor")))
+                                        _tickerRow("BackColor") = System.Drawing.ColorTranslator.ToHtml(_c)
                                     Catch
                                     End Try
                                 End If
-                                If _ddr("FontColor") & "" <> "" Then
+                                If _tickerRow("FontColor") & "" <> "" Then
                                     Try
                                         Dim _c As System.Drawing.Color
-                                        _c = System.Drawing.ColorTranslator.FromWin32(CInt(_ddr("FontColor")))
-                                        _ddr("FontColor") = System.Drawing.ColorTranslator.ToHtml(_c)
+                                        _c = System.Drawing.ColorTranslator.FromWin32(CInt(_tickerRow("FontColor")))
+                                        _tickerRow("FontColor") = System.Drawing.ColorTranslator.ToHtml(_c)
                                     Catch
                                     End Try
                                 End If
                             Next
                             ' Only rows whose colour values were rewritten are sent back to
                             ' the table.
-                            _dda.Update(_ddt)
+                            _tickerAdapter.Update(_tickerTable)
                             _upgradecommand = New OleDbCommand("UPDATE tblsettings SET [value] = '13' WHERE [Name]='Database version'", _dbconn)
                             _upgradecommand.ExecuteNonQuery()
 
@@ -509,14 +509,14 @@ Partial Public Class Server
 
                     If _old IsNot Nothing Then
                         If _old.Contains(_ticker.DBID) Then
-                            Dim _old2 As TickerRuntime
-                            _old2 = CType(_old(_ticker.DBID), TickerRuntime)
+                            Dim _oldData As TickerRuntime
+                            _oldData = CType(_old(_ticker.DBID), TickerRuntime)
                             ' Clients are notified for every ticker already in the table, even
                             ' when its text is unchanged. Only a changed text is logged. A
                             ' ticker not in the old table is neither notified nor logged, so
                             ' the first load after an empty table notifies nobody.
                             _notify.TickerTextChangedEvent(Me, _ticker.DBID, _data.RuntimeText)
-                            If _old2.RuntimeText <> _data.RuntimeText Then
+                            If _oldData.RuntimeText <> _data.RuntimeText Then
                                 LogEvent("Ticker " & _ticker.Name & " text updated to: " & _data.RuntimeText, EventLogEntryType.Information, False, False, Me)
                             End If
                         End If

@@ -21,7 +21,7 @@ Partial Public Class Server
         Dim cb As OleDbCommandBuilder
         Dim cmd As OleDbCommand
         Dim adapt As OleDbDataAdapter
-        Dim newrowid As Integer
+        Dim index As Integer
         Dim row As DataRow
         Dim table As DataTable
         Try
@@ -33,8 +33,8 @@ Partial Public Class Server
 
             ' Collection indexes start at 1. Names are compared case-insensitively, so "Lobby" and
             ' "lobby" count as the same group.
-            For newrowid = 1 To Groups(ConnectionID).Count
-                gr = CType(Groups(ConnectionID).Item(newrowid), Group)
+            For index = 1 To Groups(ConnectionID).Count
+                gr = CType(Groups(ConnectionID).Item(index), Group)
 
                 If gr.Name.ToLower = value.Name.ToLower Then Throw New Exception("Group " & value.Name & " does already exists.")
             Next
@@ -295,44 +295,44 @@ Partial Public Class Server
         Try
             Dim groupPlayerList As Collection
 
-            Dim inva As GroupPlayer
-            Dim invc As IEnumerator
-            Dim ingc As GroupPlayer
+            Dim member As GroupPlayer
+            Dim playerNames As IEnumerator
+            Dim newMember As GroupPlayer
             Dim found As Boolean
             Dim i As Integer
 
-            invc = value.GetEnumerator
+            playerNames = value.GetEnumerator
             ' Membership is read once, before any deletions. The add loop below compares against
             ' this snapshot. Removed members are not in value, so they cannot be matched by
             ' mistake.
             groupPlayerList = GroupPlayers(ConnectionID, group.DBID)
             found = False
 
-            For Each inva In groupPlayerList
+            For Each member In groupPlayerList
                 ' Collection.Contains looks up keys, not items. value must therefore hold each
                 ' player name as its key as well as its item.
-                If Not (value.Contains(inva.Player)) Then
-                    DeleteGroupPlayer(ConnectionID, inva)
+                If Not (value.Contains(member.Player)) Then
+                    DeleteGroupPlayer(ConnectionID, member)
                 End If
             Next
 
-            While invc.MoveNext
+            While playerNames.MoveNext
                 found = False
 
                 For i = 1 To groupPlayerList.Count
                     ' The loop does not stop on a match, so it always runs over the whole
                     ' snapshot.
-                    If groupPlayerList(i).player = invc.Current Then
+                    If groupPlayerList(i).player = playerNames.Current Then
                         found = True
                     End If
                 Next
 
                 If Not found Then
-                    ingc = New GroupPlayer
+                    newMember = New GroupPlayer
                     ' Only names are set. AddGroupPlayer resolves them to database IDs.
-                    ingc.Group = group.Name
-                    ingc.Player = invc.Current
-                    AddGroupPlayer(ConnectionID, ingc)
+                    newMember.Group = group.Name
+                    newMember.Player = playerNames.Current
+                    AddGroupPlayer(ConnectionID, newMember)
                 End If
             End While
         Catch exp As Exception
@@ -355,7 +355,7 @@ Partial Public Class Server
             End If
 
             GroupPlayers = New Collection
-            dt = Database.GetDataText(_DatabaseConnstr, "tblgrouppplayers", _
+            dt = Database.GetDataText(_DatabaseConnstr, "tblgroupplayers", _
                         "SELECT TblGroupPlayers.ID, TblGroups.ID AS GroupID, TblGroups.Name AS [Group], TblPlayers.ID AS PlayerID, TblPlayers.Name " & _
                         "AS Player FROM (TblGroupPlayers INNER JOIN TblGroups ON TblGroupPlayers.GroupID = TblGroups.ID) INNER JOIN TblPlayers ON " & _
                         "TblGroupPlayers.PlayerID = TblPlayers.ID")
@@ -395,7 +395,7 @@ Partial Public Class Server
             End If
 
             GroupPlayers = New Collection
-            dt = Database.GetDataText(_DatabaseConnstr, "tblgrouppplayers", _
+            dt = Database.GetDataText(_DatabaseConnstr, "tblgroupplayers", _
                         "SELECT TblGroupPlayers.ID, TblGroups.ID AS GroupID, TblGroups.Name AS [Group], TblPlayers.ID AS PlayerID, TblPlayers.Name " & _
                         "AS Player FROM (TblGroupPlayers INNER JOIN TblGroups ON TblGroupPlayers.GroupID = TblGroups.ID) INNER JOIN TblPlayers ON " & _
                         "TblGroupPlayers.PlayerID = TblPlayers.ID WHERE GroupID=" & groupid)
@@ -431,7 +431,7 @@ Partial Public Class Server
         Dim cb As OleDbCommandBuilder
         Dim cmd As OleDbCommand
         Dim adapt As OleDbDataAdapter
-        Dim newrowid As Integer
+        Dim index As Integer
         Dim row As DataRow
         Dim table As DataTable
         Dim GroupID, PlayerID As Double
@@ -446,8 +446,8 @@ Partial Public Class Server
             PlayerID = GetPlayerID(value.Player)
 
             ' The duplicate check only covers the target group, compared case-insensitively.
-            For newrowid = 1 To GroupPlayers(ConnectionID, GroupID).Count
-                gp = CType(GroupPlayers(ConnectionID, GroupID).Item(newrowid), GroupPlayer)
+            For index = 1 To GroupPlayers(ConnectionID, GroupID).Count
+                gp = CType(GroupPlayers(ConnectionID, GroupID).Item(index), GroupPlayer)
 
                 If gp.Group.ToLower = value.Group.ToLower And gp.Player.ToLower = value.Player.ToLower Then Throw New Exception("Player " & value.Player & " already belongs to group.")
             Next

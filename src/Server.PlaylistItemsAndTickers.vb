@@ -329,7 +329,7 @@ Partial Public Class Server
     ''' This returns every ticker ordered by name, in a 1-based Collection. The connection ID is not
     ''' used here.
     ''' </summary>
-    Function Tickers(ByVal COnnectionID As Guid) As Collection Implements IServer.Tickers
+    Function Tickers(ByVal ConnectionID As Guid) As Collection Implements IServer.Tickers
         Dim dt As DataTable = Nothing
         Try
             Dim myCol As New Collection
@@ -382,10 +382,10 @@ Partial Public Class Server
 
             'Check unique
             For i As Integer = 1 To Tickers(connectionID).Count
-                Dim uv As Ticker = Tickers(connectionID)(i)
+                Dim existingTicker As Ticker = Tickers(connectionID)(i)
                 ' Names are compared case-insensitively, so "News" and "news" count as the same
                 ' ticker.
-                If uv.Name.ToLower = value.Name.ToLower Then
+                If existingTicker.Name.ToLower = value.Name.ToLower Then
                     Throw New Exception("Ticker " & value.Name & " does already exists.")
                 End If
             Next
@@ -490,16 +490,16 @@ Partial Public Class Server
             ' name.
             Dim mycol As Collection = Tickers(ConnectionID)
             For i As Integer = 1 To mycol.Count
-                Dim mt As Ticker = mycol(i)
-                If mt.DBID = value.DBID Then
+                Dim existingTicker As Ticker = mycol(i)
+                If existingTicker.DBID = value.DBID Then
                     blnexists = True
                     Exit For
                 End If
             Next
             ' The check matches on DBID, although the message shows the Name.
             If blnexists = False Then Throw New Exception("Ticker " & value.Name & " does not exist.")
-            For Each mt As Ticker In mycol
-                If mt.DBID <> value.DBID AndAlso mt.Name.ToLower = value.Name.ToLower Then Throw New Exception("Ticker " & value.Name & " does already exists.")
+            For Each existingTicker As Ticker In mycol
+                If existingTicker.DBID <> value.DBID AndAlso existingTicker.Name.ToLower = value.Name.ToLower Then Throw New Exception("Ticker " & value.Name & " does already exists.")
             Next
 
             mycmd = New OleDbCommand

@@ -13,7 +13,7 @@ Partial Public Class Server
 		Dim tbl As DataTable
 		Try
 			If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
-			Dim playlist As New Collection
+			Dim coll As New Collection
 			tbl = Database.GetDataText(_DatabaseConnstr, "tblplaylists", "select * from tblplaylists order by name")
 			For Each dr As DataRow In tbl.Rows
 				Dim o As New Playlist
@@ -29,9 +29,9 @@ Partial Public Class Server
 				o.AdvanceTime = dr("AdvanceTime")
 				o.Animation = dr("Animation")
 				o.AnimationSpeed = dr("AnimationSpeed")
-				playlist.Add(o)
+				coll.Add(o)
 			Next
-			Return playlist
+			Return coll
 		Catch ex As Exception
 			LogEvent("Playlists: " & ex.Message, EventLogEntryType.Error, False, Me)
 			' Only the message is passed on, as a plain Exception, so callers see neither the
@@ -349,27 +349,27 @@ Partial Public Class Server
 				' are added.
 				For e As Double = 1 To value.Count
 					Dim bEdit As Boolean = False
-					Dim pltoedittodb As PlaylistItem
-					Dim pltoedittofrom As PlaylistItem
+					Dim storedItem As PlaylistItem
+					Dim givenItem As PlaylistItem
 					If e <= pllist.Count Then
-						pltoedittodb = pllist(e)
-						pltoedittofrom = value(e)
+						storedItem = pllist(e)
+						givenItem = value(e)
 					Else
-						pltoedittodb = New PlaylistItem
-						pltoedittofrom = value(e)
+						storedItem = New PlaylistItem
+						givenItem = value(e)
 					End If
 					' Every item that is written is tied to this playlist's DBID.
-					If pltoedittodb.PlaylistID <> playlist.DBID Then pltoedittodb.PlaylistID = playlist.DBID : bEdit = True
-					If pltoedittodb.Sequence <> pltoedittofrom.Sequence Then pltoedittodb.Sequence = pltoedittofrom.Sequence : bEdit = True
-					If pltoedittodb.Folder <> pltoedittofrom.Folder Then pltoedittodb.Folder = pltoedittofrom.Folder : bEdit = True
-					If pltoedittodb.Filename <> pltoedittofrom.Filename Then pltoedittodb.Filename = pltoedittofrom.Filename : bEdit = True
-					If pltoedittodb.Description <> pltoedittofrom.Description Then pltoedittodb.Description = pltoedittofrom.Description : bEdit = True
-					If pltoedittodb.Expiration <> pltoedittofrom.Expiration Then pltoedittodb.Expiration = pltoedittofrom.Expiration : bEdit = True
+					If storedItem.PlaylistID <> playlist.DBID Then storedItem.PlaylistID = playlist.DBID : bEdit = True
+					If storedItem.Sequence <> givenItem.Sequence Then storedItem.Sequence = givenItem.Sequence : bEdit = True
+					If storedItem.Folder <> givenItem.Folder Then storedItem.Folder = givenItem.Folder : bEdit = True
+					If storedItem.Filename <> givenItem.Filename Then storedItem.Filename = givenItem.Filename : bEdit = True
+					If storedItem.Description <> givenItem.Description Then storedItem.Description = givenItem.Description : bEdit = True
+					If storedItem.Expiration <> givenItem.Expiration Then storedItem.Expiration = givenItem.Expiration : bEdit = True
 					If e <= pllist.Count Then
 						' Only stored items with a changed field are written back.
-						If bEdit = True Then EditPlaylistItem(ConnectionID, pltoedittodb)
+						If bEdit = True Then EditPlaylistItem(ConnectionID, storedItem)
 					Else
-						AddPlaylistItem(ConnectionID, pltoedittodb)
+						AddPlaylistItem(ConnectionID, storedItem)
 					End If
 				Next
 				' Removes the stored rows beyond the incoming count. The loop does not run when
@@ -389,7 +389,7 @@ Partial Public Class Server
 		Dim tbl As DataTable
 		Try
 			If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
-			Dim playlist As New Collection
+			Dim items As New Collection
 			tbl = Database.GetDataText(_DatabaseConnstr, "tblplaylistitems", "SELECT * FROM TblPlaylistItems ORDER BY SEQUENCE")
 			Dim folder As String = ""
 			Dim filename As String = ""
@@ -443,10 +443,10 @@ Partial Public Class Server
 					Else
 						o.Expiration = dr("Expiration")
 					End If
-					playlist.Add(o)
+					items.Add(o)
 				End If
 			Next
-			Return playlist
+			Return items
 		Catch ex As Exception
 			LogEvent("PlaylistItems: " & ex.Message, EventLogEntryType.Error, False, Me)
 			Throw New Exception(ex.Message)
@@ -461,7 +461,7 @@ Partial Public Class Server
 		Dim tbl As DataTable
 		Try
 			If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
-			Dim playlist As New Collection
+			Dim items As New Collection
 			tbl = Database.GetDataText(_DatabaseConnstr, "tblplaylistitems", "SELECT * FROM TblPlaylistItems WHERE PlaylistID=" & playlistid & " ORDER BY SEQUENCE")
 			Dim folder As String = ""
 			Dim filename As String = ""
@@ -504,10 +504,10 @@ Partial Public Class Server
 					Else
 						o.Expiration = dr("Expiration")
 					End If
-					playlist.Add(o)
+					items.Add(o)
 				End If
 			Next
-			Return playlist
+			Return items
 		Catch ex As Exception
 			LogEvent("PlaylistItems: " & ex.Message, EventLogEntryType.Error, False, Me)
 			Throw New Exception(ex.Message)

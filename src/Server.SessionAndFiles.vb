@@ -31,32 +31,32 @@ Partial Public Class Server
             End If
 
             ' find out if the client is a scheduler or a player
-            Dim p As String = ""
+            Dim clientName As String = ""
             If _schedulerapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _schedulerapplications.Item(ConnectionID)
-                p = c.Name
+                clientName = c.Name
             ElseIf _playerapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _playerapplications.Item(ConnectionID)
-                p = c.Name
+                clientName = c.Name
             ElseIf _sdkapplications.Contains(ConnectionID) Then
                 Dim c As ConnectionInfo = _sdkapplications.Item(ConnectionID)
-                p = c.Name
+                clientName = c.Name
             End If
             If _schedulerapplications.Contains(ConnectionID) Then
                 _schedulerapplications.Remove(ConnectionID)
                 _alivetimestamps.Remove(ConnectionID)
-                LogEvent("Scheduler " & p & " disconnected", EventLogEntryType.Information, False, Me)
+                LogEvent("Scheduler " & clientName & " disconnected", EventLogEntryType.Information, False, Me)
             ElseIf _playerapplications.Contains(ConnectionID) Then
                 _playerapplications.Remove(ConnectionID)
-                LogEvent("Player " & p & " disconnected", EventLogEntryType.Information, True, Me)
+                LogEvent("Player " & clientName & " disconnected", EventLogEntryType.Information, True, Me)
                 _alivetimestamps.Remove(ConnectionID)
                 Try
-                    _notify.PlayerDisconnected(GetPlayerID(p))
+                    _notify.PlayerDisconnected(GetPlayerID(clientName))
                 Catch
                 End Try
             ElseIf _sdkapplications.Contains(ConnectionID) Then
                 _sdkapplications.Remove(ConnectionID)
-                LogEvent("SDK " & p & " disconnected", EventLogEntryType.Information, False, Me)
+                LogEvent("SDK " & clientName & " disconnected", EventLogEntryType.Information, False, Me)
                 _alivetimestamps.Remove(ConnectionID)
             End If
         Catch ex As Exception

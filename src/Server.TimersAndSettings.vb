@@ -321,10 +321,10 @@ Implements IServer
             ' start timer after a delay so it doesn't run immediately. Added 5 minutes.
             Thread.Sleep(300000)
 
-            Dim ts1 As Date = Now
+            Dim timeNow As Date = Now
 
             'next execution should be at the start of the next hour.
-            _tmrCurrentTime.Interval = (1000 * (60 - ts1.Minute) * 60) - (1000 * ts1.Second) + 1000
+            _tmrCurrentTime.Interval = (1000 * (60 - timeNow.Minute) * 60) - (1000 * timeNow.Second) + 1000
 
             'Start the timer
             _tmrCurrentTime.Start()
