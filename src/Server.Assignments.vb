@@ -8,9 +8,6 @@ Partial Public Class Server
     Inherits MarshalByRefObject
     Implements IServer
 
-#Region "Declarations"
-#End Region
-
 #Region "TextMessageAssignments"
     ''' <summary>
     ''' Deletes one text message assignment. The ID must appear in the caller's own

@@ -1171,8 +1171,6 @@ Partial Public Class Server
 
                 If Not Server.ToUpper.StartsWith("FTP://") Then Server = "ftp://" & Server
                 If Not Server.EndsWith("/") Then Server &= "/"
-                ' Folder already ends in "/" from the first check, so this line changes nothing.
-                If Not Folder.EndsWith("/") Then Folder &= "/"
 
                 'get the object used to communicate with the server.
                 Dim Request As System.Net.FtpWebRequest
@@ -1213,7 +1211,6 @@ Partial Public Class Server
                 If Not Folder.EndsWith("/") Then Folder &= "/"
                 If Not Server.ToUpper.StartsWith("FTP://") Then Server = "ftp://" & Server
                 If Not Server.EndsWith("/") Then Server &= "/"
-                If Not Folder.EndsWith("/") Then Folder &= "/"
                 Dim request As System.Net.FtpWebRequest
                 Dim response As System.Net.WebResponse
                 Dim Path As String = Me.Server & Me.Folder & Me.Filename

@@ -17,10 +17,6 @@ Partial Public Class Server
     Implements IServer
 
 
-#Region " Declarations "
-
-#End Region
-
 
     Public Sub Disconnect(ByVal ConnectionID As System.Guid) Implements IServer.Disconnect
         Try

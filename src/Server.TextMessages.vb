@@ -8,10 +8,6 @@ Partial Public Class Server
 	Inherits MarshalByRefObject
 	Implements IServer
 
-#Region " Shared Member Variables "
-
-#End Region
-
 #Region " Ticker Functions "
 
 	Public Sub DeleteTicker(ByVal ConnectionID As System.Guid, ByVal value As IServer.Ticker) Implements IServer.DeleteTicker
