@@ -147,7 +147,7 @@ weiter:
                 ' calls.
                 bolaktiv = True
                 If Not System.Diagnostics.EventLog.SourceExists(AppName) Then
-                    objEventLog.CreateEventSource(AppName, LogName)
+                    System.Diagnostics.EventLog.CreateEventSource(AppName, LogName)
                     objEventLog.Source = AppName
                     objEventLog.ModifyOverflowPolicy(System.Diagnostics.OverflowAction.OverwriteAsNeeded, 7)
                 End If

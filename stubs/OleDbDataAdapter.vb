@@ -36,7 +36,7 @@ Namespace Global.System.Data.OleDb
                         Next
                         For i As Integer = 0 To reader.FieldCount - 1
                             Dim name As String = names(i)
-                            If names.FindAll(Function(n) String.Equals(n, names(i), StringComparison.OrdinalIgnoreCase)).Count > 1 Then
+                            If names.FindAll(Function(n) String.Equals(n, name, StringComparison.OrdinalIgnoreCase)).Count > 1 Then
                                 name = schema.Rows(i)("BaseTableName") & "." & name
                             End If
                             dataTable.Columns.Add(name, reader.GetFieldType(i))
