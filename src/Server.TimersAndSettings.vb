@@ -438,7 +438,7 @@ Implements IServer
             ' Load all settings in hashtable if not already loaded. The list is filled before it
             ' is shared, and read through its own reference, so another thread never sees it half
             ' filled and a save that drops the cache meanwhile does not take it from this reader.
-            Dim settings As SortedList = _htSettings
+            Dim settings As SortedList = _settingsCache
             If settings Is Nothing Then
                 settings = New SortedList
                 SyncLock settings
@@ -450,7 +450,7 @@ Implements IServer
                     Next
                     table.Dispose()
                 End SyncLock
-                _htSettings = settings
+                _settingsCache = settings
             End If
 
             ' Retrieve specific setting
@@ -517,11 +517,11 @@ Implements IServer
 
             If found = True Then
                 ' Add/Update value in hashtable
-                If _htSettings Is Nothing = False Then
-                    If _htSettings.Contains(row("Name")) = False Then
-                        _htSettings.Add(row("Name"), row("Value") & "")
+                If _settingsCache Is Nothing = False Then
+                    If _settingsCache.Contains(row("Name")) = False Then
+                        _settingsCache.Add(row("Name"), row("Value") & "")
                     Else
-                        _htSettings.Item(Name) = Value
+                        _settingsCache.Item(Name) = Value
                     End If
                 End If
 
@@ -531,9 +531,9 @@ Implements IServer
 
                 ' Destroy hashtable, we only really destroy it if it has been filled already 
                 ' otherwise every refresh first time will force a db lookup.
-                If _htSettings Is Nothing = False Then
-                    SyncLock _htSettings
-                        _htSettings = Nothing
+                If _settingsCache Is Nothing = False Then
+                    SyncLock _settingsCache
+                        _settingsCache = Nothing
                     End SyncLock
                 End If
             End If

@@ -41,7 +41,7 @@ Partial Public Class Server
 	Private ReadOnly _MailLock As New Object
 	Private _ReloadTblPlayers As Boolean = True
 	Private _CachedTblPlayers As System.Data.DataTable = Nothing
-	Private _htSettings As SortedList
+	Private _settingsCache As SortedList
 
 	Private _thumbnailNeeded As Boolean
 
