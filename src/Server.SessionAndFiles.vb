@@ -16,8 +16,6 @@ Partial Public Class Server
     Inherits MarshalByRefObject
     Implements IServer
 
-
-
     Public Sub Disconnect(ByVal ConnectionID As System.Guid) Implements IServer.Disconnect
         Try
             ListAllPlayerConnections()
